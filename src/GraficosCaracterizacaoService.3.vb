@@ -156,7 +156,7 @@ Partial Public Class GraficosCaracterizacaoService
         Dim distinctKeys = dAnos.Values.SelectMany(Function(_ls) _ls).Distinct()
         ' Every id in distinctKeys needs a matching NomeAnoEscolar row, or the lookup below throws
         ' KeyNotFoundException.
-        Dim dNomesAnos = New NomeAnoEscolarCollection().Where(NomeAnoEscolar.Columns.Pk_NomeAnoEscolar, Comparison.In, distinctKeys).Load().ToDictionary(Function(_na1) _na1.Pk_NomeAnoEscolar, Function(_na) _na.Des_NomeAnoEscolar)
+        Dim dNomesAnos = New NomeAnoEscolarCollection().Where(NomeAnoEscolar.Columns.Pk_NomeAnoEscolar, Comparison.In, distinctKeys).Load().ToDictionary(Function(_na1) _na1.Pk_NomeAnoEscolar, Function(_na) _na.Nome)
         For Each idNAE In distinctKeys
             ' The lambda uses this copy, because in this language version the For Each variable is
             ' shared across iterations.
@@ -188,11 +188,11 @@ Partial Public Class GraficosCaracterizacaoService
             .Titulo = titulo
         }
 
-        For Each dBySex In alunos.GroupBy(Function(_a) _a.IdeSexo)
+        For Each dBySex In alunos.GroupBy(Function(_a) _a.SEXO)
             Dim sexo As String = dBySex.Key
             Dim valor = dBySex.Count()
             Dim percentagem = Math.Round((valor * 100) / alunos.Count, 1)
-            ' Any IdeSexo other than "M", including Nothing, is labelled Raparigas.
+            ' Any SEXO other than "M", including Nothing, is labelled Raparigas.
             Dim titulo__ = If(sexo = "M", "Rapazes", "Raparigas")
 
             g.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {
@@ -216,8 +216,8 @@ Partial Public Class GraficosCaracterizacaoService
             .Circular = True,
             .Titulo = titulo
         }
-        Dim dNAcionalidade = New Nacionalidade_MisiCollection().Where(Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI, Comparison.In, alunos.Select(Function(_al) _al.Fk_NacionalidadeMISI).Distinct()).Load().ToDictionary(Function(_na) _na.Pk_NacionalidadeMISI, Function(_na1) _na1.Des_NacionalidadeMISI)
-        For Each dByNacionalidade In alunos.GroupBy(Function(_a) _a.Fk_NacionalidadeMISI)
+        Dim dNAcionalidade = New Nacionalidade_MisiCollection().Where(Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI, Comparison.In, alunos.Select(Function(_al) _al.ID_Nacionalidade).Distinct()).Load().ToDictionary(Function(_na) _na.Pk_NacionalidadeMISI, Function(_na1) _na1.Designacao)
+        For Each dByNacionalidade In alunos.GroupBy(Function(_a) _a.ID_Nacionalidade)
             Dim idNacionalidade As Integer = dByNacionalidade.Key
             ' Nationalities with no MISI description are left out of the chart and table, yet the
             ' percentages still divide by the whole class.
@@ -249,7 +249,7 @@ Partial Public Class GraficosCaracterizacaoService
         }
         ' Age counts years only, so a student born in year Y is 13 for anoLetivo Y + 13 whatever
         ' the birth month.
-        Dim dIdade = alunos.Select(Function(_a) anoLetivo - _a.DtaNasc.Year)
+        Dim dIdade = alunos.Select(Function(_a) anoLetivo - _a.NASCIMENTO.Year)
         ' Min, Max and Average throw when alunos is empty.
         Dim minimo As Integer = dIdade.Min()
         Dim maximo As Integer = dIdade.Max()
@@ -298,7 +298,7 @@ Partial Public Class GraficosCaracterizacaoService
             .Titulo = titulo
         }
 
-        Dim dByASE = alunos.GroupBy(Function(_a) _a.Val_ASE)
+        Dim dByASE = alunos.GroupBy(Function(_a) _a.EscalaoAse)
         For Each dASE In dByASE
             Dim valor_ase As String = dASE.Key
             Dim valor = dASE.Count()
@@ -332,7 +332,7 @@ Partial Public Class GraficosCaracterizacaoService
             .Circular = True,
             .Titulo = titulo
         }
-        Dim dEnsinoArticulado = alunos.GroupBy(Function(_a) _a.FlgAlunoEnsinoArticulado)
+        Dim dEnsinoArticulado = alunos.GroupBy(Function(_a) _a.AlunoComEnsinoArticulado)
         ' FirstOrDefault returns Nothing when no student falls in that group; the next lines turn
         ' that into 0.
         Dim dEAS As IGrouping(Of Boolean, Aluno) = dEnsinoArticulado.FirstOrDefault(Function(_g) _g.Key = True)

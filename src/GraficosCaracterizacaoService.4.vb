@@ -17,7 +17,7 @@ Partial Public Class GraficosCaracterizacaoService
         gt.Circular = True
         gt.Titulo = titulo
 
-        Dim grupoAlunos = alunos.GroupBy(Function(a) a.NEE)
+        Dim grupoAlunos = alunos.GroupBy(Function(a) a.AlunoComNEE)
 
         ' A value that no student has produces no group. The Nothing checks then turn it into a
         ' zero count, so both rows are always present.
@@ -110,8 +110,8 @@ Partial Public Class GraficosCaracterizacaoService
         gt.Titulo = titulo
 
         'grafico, tabela
-        Dim alunosComp = alunos.GroupBy(Function(a) a.TemComputadorEmCasa)
-        Dim alunosInternet = alunos.GroupBy(Function(a) a.TemInternetEmCasa)
+        Dim alunosComp = alunos.GroupBy(Function(a) a.TemComputador)
+        Dim alunosInternet = alunos.GroupBy(Function(a) a.TemInternet)
 
         Dim aluCompSim = alunosComp.FirstOrDefault(Function(g) g.Key = True)
         Dim aluCompNao = alunosComp.FirstOrDefault(Function(g) g.Key = False)
@@ -157,11 +157,11 @@ Partial Public Class GraficosCaracterizacaoService
         gt.Titulo = titulo
         ' The distinct ids limit the SubSonic "In" query to the nationalities actually present in
         ' the class.
-        Dim ids = alunos.Select(Function(x) x.Filiacao.PaiNacionalidadeId).Distinct()
+        Dim ids = alunos.Select(Function(x) x.ID_Nacionalidade_Pai).Distinct()
         Dim nac As Dictionary(Of Integer, String) = (New InovarDal.DALMISI.Nacionalidade_MisiCollection).Where(InovarDal.DALMISI.Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI, SubSonic.Comparison.In, ids).Load.ToDictionary(Of Integer, String)(Function(x) x.Pk_NacionalidadeMISI, Function(x) x.Designacao)
         ' Groups keep the order in which each id is first met among the students. The chart and
         ' the table both use the same nac.Try(id) label for a group.
-        For Each grupo In alunos.GroupBy(Function(x) x.Filiacao.PaiNacionalidadeId)
+        For Each grupo In alunos.GroupBy(Function(x) x.ID_Nacionalidade_Pai)
             Dim id = grupo.Key
             Dim total As Integer = grupo.Count
             Dim percent As Double = Math.Round(total * 100 / alunos.Count, 1)
@@ -177,9 +177,9 @@ Partial Public Class GraficosCaracterizacaoService
         Dim gt As New GraficoETabela
         gt.Circular = True
         gt.Titulo = titulo
-        Dim ids = alunos.Select(Function(x) x.Filiacao.PaiFormacaoAcademicaId).Distinct()
+        Dim ids = alunos.Select(Function(x) x.Codigo_Nivel_Pai).Distinct()
         Dim nac As Dictionary(Of Integer, String) = (New InovarDal.DALMISI.FormacaoAcademica_MisiCollection).Where(InovarDal.DALMISI.FormacaoAcademica_Misi.Columns.Pk_FormacaoAcademicaMISI, SubSonic.Comparison.In, ids).Load.ToDictionary(Of Integer, String)(Function(x) x.Pk_FormacaoAcademicaMISI, Function(x) x.Designacao)
-        For Each grupo In alunos.GroupBy(Function(x) x.Filiacao.PaiFormacaoAcademicaId)
+        For Each grupo In alunos.GroupBy(Function(x) x.Codigo_Nivel_Pai)
             Dim id = grupo.Key
             Dim total As Integer = grupo.Count
             Dim percent As Double = Math.Round(total * 100 / alunos.Count, 1)
@@ -194,9 +194,9 @@ Partial Public Class GraficosCaracterizacaoService
         Dim gt As New GraficoETabela
         gt.Circular = True
         gt.Titulo = titulo
-        Dim ids = alunos.Select(Function(x) x.Filiacao.PaiSituacaoEmpregoId).Distinct()
+        Dim ids = alunos.Select(Function(x) x.ID_SituacaoEmp_Pai).Distinct()
         Dim nac As Dictionary(Of Integer, String) = (New InovarDal.DALMISI.SituacaoEmprego_MisiCollection).Where(InovarDal.DALMISI.SituacaoEmprego_Misi.Columns.Pk_SituacaoEmpregoMISI, SubSonic.Comparison.In, ids).Load.ToDictionary(Of Integer, String)(Function(x) x.Pk_SituacaoEmpregoMISI, Function(x) x.Designacao)
-        For Each grupo In alunos.GroupBy(Function(x) x.Filiacao.PaiSituacaoEmpregoId)
+        For Each grupo In alunos.GroupBy(Function(x) x.ID_SituacaoEmp_Pai)
             Dim id = grupo.Key
             Dim total As Integer = grupo.Count
             Dim percent As Double = Math.Round(total * 100 / alunos.Count, 1)
@@ -217,9 +217,9 @@ Partial Public Class GraficosCaracterizacaoService
 
         'obter grupos de idade
 
-        Dim candidatos = alunos.FindAll(Function(a) a.Filiacao.PaiAnoNascimento.HasValue)
+        Dim candidatos = alunos.FindAll(Function(a) a.DataNascimento_Pai <> Date.MinValue)
 
-        Dim ids = candidatos.Select(Function(x) x.Filiacao.PaiAnoNascimento.Value)
+        Dim ids = candidatos.Select(Function(x) x.DataNascimento_Pai.Year)
 
         ' With no known years the method returns before storing anything, so entry "33" keeps
         ' whatever it already held.
@@ -254,7 +254,7 @@ Partial Public Class GraficosCaracterizacaoService
         For Each grupo As KeyValuePair(Of Integer, Integer) In grupos
             ' The "<" bound matches the "[a, b[" label, so a year on a boundary is counted only in
             ' the band it starts.
-            Dim total As Integer = candidatos.Count(Function(x) x.Filiacao.PaiAnoNascimento >= grupo.Key AndAlso x.Filiacao.PaiAnoNascimento < grupo.Value)
+            Dim total As Integer = candidatos.Where(Function(x) x.DataNascimento_Pai.Year >= grupo.Key AndAlso x.DataNascimento_Pai.Year < grupo.Value).Count()
             ' Divides by all students, not only fathers with a known year, so these percentages
             ' add up to less than 100 when years are missing.
             Dim p = Math.Round(total * 100 / alunos.Count, 1)
@@ -270,9 +270,9 @@ Partial Public Class GraficosCaracterizacaoService
         Dim gt As New GraficoETabela
         gt.Circular = True
         gt.Titulo = titulo
-        Dim ids = alunos.Select(Function(x) x.Filiacao.MaeNacionalidadeId).Distinct()
+        Dim ids = alunos.Select(Function(x) x.ID_Nacionalidade_Mae).Distinct()
         Dim nac As Dictionary(Of Integer, String) = (New InovarDal.DALMISI.Nacionalidade_MisiCollection).Where(InovarDal.DALMISI.Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI, SubSonic.Comparison.In, ids).Load.ToDictionary(Of Integer, String)(Function(x) x.Pk_NacionalidadeMISI, Function(x) x.Designacao)
-        For Each grupo In alunos.GroupBy(Function(x) x.Filiacao.MaeNacionalidadeId)
+        For Each grupo In alunos.GroupBy(Function(x) x.ID_Nacionalidade_Mae)
             Dim id = grupo.Key
             Dim total As Integer = grupo.Count
             Dim percent As Double = Math.Round(total * 100 / alunos.Count, 1)

@@ -26,10 +26,10 @@ Partial Public Class GraficosCaracterizacaoService
         Dim graficoTabela As New GraficoETabela() With {.Circular = True, .Titulo = titulo}
         ' Only designations for ids that occur among the students are fetched, in one query using
         ' an IN list.
-        Dim formacoesAcademicas = (From d In alunos Select d.fk_Mae_FormacaoAcademicaMISI).Distinct
+        Dim formacoesAcademicas = (From d In alunos Select d.Codigo_Nivel_Mae).Distinct
         Dim formacoesAcademicasDesc = (From fa In New DALMISI.FormacaoAcademica_MisiCollection().Where(DALMISI.FormacaoAcademica_Misi.Columns.Pk_FormacaoAcademicaMISI, SubSonic.Comparison.In, formacoesAcademicas).Load()).ToDictionary(Function(i) i.Pk_FormacaoAcademicaMISI, Function(i) i.Designacao)
 
-        For Each familia In alunos.GroupBy(Function(a) a.fk_Mae_FormacaoAcademicaMISI)
+        For Each familia In alunos.GroupBy(Function(a) a.Codigo_Nivel_Mae)
             Dim fa = familia.Key
             Dim valor = familia.Count()
             ' In Visual Basic the / operator divides as floating point, so no integer truncation
@@ -65,10 +65,10 @@ Partial Public Class GraficosCaracterizacaoService
     ''' <remarks></remarks>
     Private Sub Mae_Sit_Emprego(titulo As String)
         Dim graficoTabela As New GraficoETabela() With {.Circular = True, .Titulo = titulo}
-        Dim situacoesEprego = (From d In alunos Select d.fk_Mae_SituacaoEmpregoMISI).Distinct
+        Dim situacoesEprego = (From d In alunos Select d.ID_SituacaoEmp_Mae).Distinct
         Dim situacoesEpregoDesc = (From se In New DALMISI.SituacaoEmprego_MisiCollection().Where(DALMISI.SituacaoEmprego_Misi.Columns.Pk_SituacaoEmpregoMISI, SubSonic.Comparison.In, situacoesEprego).Load()).ToDictionary(Function(i) i.Pk_SituacaoEmpregoMISI, Function(i) i.Designacao)
 
-        For Each situacao In alunos.GroupBy(Function(a) a.fk_Mae_SituacaoEmpregoMISI)
+        For Each situacao In alunos.GroupBy(Function(a) a.ID_SituacaoEmp_Mae)
             Dim fa = situacao.Key
             Dim valor = situacao.Count()
             ' Percentage over all students, rounded to one decimal place.
@@ -99,11 +99,11 @@ Partial Public Class GraficosCaracterizacaoService
     ''' <remarks></remarks>
     Private Sub Mae_Idade(titulo As String)
         Dim graficoTabela As New GraficoETabela() With {.Titulo = titulo}
-        Dim alunosComMae = alunos.FindAll(Function(o) Not String.IsNullOrEmpty(o.DataNascimentoMae))
+        Dim alunosComMae = alunos.FindAll(Function(o) o.DataNascimento_Mae <> Date.MinValue)
 
         ' This query is re-run by every Count below. It stays consistent because alunosComMae is a
         ' fixed list.
-        Dim idades = From a In alunosComMae Select a.IdadeMae
+        Dim idades = From a In alunosComMae Select CalculaIdade(a.DataNascimento_Mae, Date.Today)
 
         ' Min and Max throw on an empty sequence. With no birth dates the method returns before
         ' storing anything, so slot 37 is left as it was.
@@ -138,7 +138,7 @@ Partial Public Class GraficosCaracterizacaoService
         Next
 
         For Each keyPair In dict
-            Dim total = idades.Count(Function(idade) idade >= keyPair.Key AndAlso idade <= keyPair.Value)
+            Dim total = idades.Count(Function(idade) idade >= keyPair.Key AndAlso idade < keyPair.Value)
             Dim descricao = "[" & keyPair.Key & ", " & keyPair.Value & "["
             ' The divisor is every student, including those without a mother's birth date, so the
             ' band percentages add up to less than 100 when some dates are missing.
@@ -160,11 +160,11 @@ Partial Public Class GraficosCaracterizacaoService
     ''' <remarks></remarks>
     Private Sub EE_Parentesco(titulo As String)
         Dim graficoTabela As New GraficoETabela() With {.Titulo = titulo}
-        Dim pars = (From d In alunos Select d.fk_Parentesco_MISI).Distinct
+        Dim pars = (From d In alunos Select d.Tipo).Distinct
         ' Parentesco rows are keyed by Id, not by a Pk_ column as in the other lookups.
         Dim parsDesc = (From a In New DALMISI.Parentesco_MisiCollection().Where(DALMISI.Parentesco_Misi.Columns.Id, SubSonic.Comparison.In, pars).Load()).ToDictionary(Function(i) i.Id, Function(i) i.Designacao)
 
-        For Each par In alunos.GroupBy(Function(a) a.fk_Parentesco_MISI)
+        For Each par In alunos.GroupBy(Function(a) a.Tipo)
             Dim idPar = par.Key
             Dim desc = parsDesc.Try(idPar, Nothing)
             Dim numEE = par.Count()
@@ -193,11 +193,11 @@ Partial Public Class GraficosCaracterizacaoService
     ''' <remarks></remarks>
     Private Sub EE_Nacionalidade(titulo As String)
         Dim graficoTabela As New GraficoETabela() With {.Circular = True, .Titulo = titulo}
-        Dim nacs = (From a In alunos Select a.fk_Nacionalidade_MISI).Distinct
+        Dim nacs = (From a In alunos Select a.FK_Nacionalidade).Distinct
         ' Only nationalities that occur among the students are loaded.
         Dim nacsDesc = (From n In New DALMISI.Nacionalidade_MisiCollection().Where(DALMISI.Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI, SubSonic.Comparison.In, nacs).Load).ToDictionary(Function(i) i.Pk_NacionalidadeMISI, Function(i) i.Designacao)
 
-        For Each nac In alunos.GroupBy(Function(a) a.fk_Nacionalidade_MISI)
+        For Each nac In alunos.GroupBy(Function(a) a.FK_Nacionalidade)
             Dim idNac = nac.Key
             Dim numAlunos = nac.Count()
             Dim pct As Double = Math.Round(numAlunos * 100 / alunos.Count(), 1)
@@ -215,21 +215,21 @@ Partial Public Class GraficosCaracterizacaoService
 
 #End Region
 
-#Region "Habilitação Académica do Pai"
+#Region "Habilitação Académica do EE"
 
     ''' <summary>
-    ''' Informa sobre a formação académica do pai dos alunos do agrupamento.
+    ''' Informa sobre a formação académica dos encarregados de educação dos alunos do agrupamento.
     ''' </summary>
     ''' <param name="titulo">Titulo a apresentar em relatório para o grafico e tabela.</param>
     ''' <remarks></remarks>
     Private Sub EE_Form_Academica(titulo As String)
         Dim graficoTabela As New GraficoETabela() With {.Circular = True, .Titulo = titulo}
-        ' This method groups by the father's academic level (fk_Pai_FormacaoAcademicaMISI) and
-        ' stores the result in slot 40.
-        Dim formacoesAcademicas = (From d In alunos Select d.fk_Pai_FormacaoAcademicaMISI).Distinct
+        ' This method groups by the guardian's academic level (FK_FormacaoProfissional) and stores
+        ' the result in slot 40.
+        Dim formacoesAcademicas = (From d In alunos Select d.FK_FormacaoProfissional).Distinct
         Dim formacoesAcademicasDesc = (From fa In New DALMISI.FormacaoAcademica_MisiCollection().Where(DALMISI.FormacaoAcademica_Misi.Columns.Pk_FormacaoAcademicaMISI, SubSonic.Comparison.In, formacoesAcademicas).Load()).ToDictionary(Function(i) i.Pk_FormacaoAcademicaMISI, Function(i) i.Designacao)
 
-        For Each familia In alunos.GroupBy(Function(a) a.fk_Pai_FormacaoAcademicaMISI)
+        For Each familia In alunos.GroupBy(Function(a) a.FK_FormacaoProfissional)
             Dim fa = familia.Key
             Dim valor = familia.Count()
             Dim pct = Math.Round(valor * 100 / alunos.Count(), 1)
@@ -251,21 +251,21 @@ Partial Public Class GraficosCaracterizacaoService
 
 #End Region
 
-#Region "Situação de Emprego do Pai"
+#Region "Situação de Emprego do EE"
 
     ''' <summary>
-    ''' Informa sobre a situação de emprego do pai dos alunos do agrupamento.
+    ''' Informa sobre a situação de emprego dos encarregados de educação dos alunos do agrupamento.
     ''' </summary>
     ''' <param name="titulo">Titulo a apresentar em relatório para o grafico e tabela.</param>
     ''' <remarks></remarks>
     Private Sub EE_Sit_Emprego(titulo As String)
         Dim graficoTabela As New GraficoETabela() With {.Circular = True, .Titulo = titulo}
-        ' This method groups by the father's job situation (fk_Pai_SituacaoEmpregoMISI) and stores
-        ' the result in slot 41.
-        Dim situacoesEprego = (From d In alunos Select d.fk_Pai_SituacaoEmpregoMISI).Distinct
+        ' This method groups by the guardian's job situation (FK_SituacaoEmprego) and stores the
+        ' result in slot 41.
+        Dim situacoesEprego = (From d In alunos Select d.FK_SituacaoEmprego).Distinct
         Dim situacoesEpregoDesc = (From se In New DALMISI.SituacaoEmprego_MisiCollection().Where(DALMISI.SituacaoEmprego_Misi.Columns.Pk_SituacaoEmpregoMISI, SubSonic.Comparison.In, situacoesEprego).Load()).ToDictionary(Function(i) i.Pk_SituacaoEmpregoMISI, Function(i) i.Designacao)
 
-        For Each situacao In alunos.GroupBy(Function(a) a.fk_Pai_SituacaoEmpregoMISI)
+        For Each situacao In alunos.GroupBy(Function(a) a.FK_SituacaoEmprego)
             Dim fa = situacao.Key
             Dim valor = situacao.Count()
             Dim pct = Math.Round(valor * 100 / alunos.Count(), 1)
@@ -287,25 +287,25 @@ Partial Public Class GraficosCaracterizacaoService
 
 #End Region
 
-#Region "Idade - dos pais"
+#Region "Idade - do EE"
     ''' <summary>
-    ''' Calcula a idade do progenitor durante o último ano letivo.
+    ''' Calcula a idade atual dos encarregados de educação.
     ''' </summary>
     ''' <param name="titulo">Titutlo a apresentar no relatório para o grafico e tabela.</param>
     ''' <remarks></remarks>
     Private Sub EE_Idade(titulo As String)
         Dim graficoTabela As New GraficoETabela() With {.Titulo = titulo}
-        ' Only students with a father's birth date take part in the age bands.
-        Dim alunosComPai = alunos.FindAll(Function(o) Not String.IsNullOrEmpty(o.DataNascimentoPai))
+        ' Only students with a guardian's birth date take part in the age bands.
+        Dim alunosComEE = alunos.FindAll(Function(o) o.DataNascimento <> Date.MinValue)
 
-        Dim idades = From a In alunosComPai Select a.IdadePai
+        Dim idades = From a In alunosComEE Select CalculaIdade(a.DataNascimento, Date.Today)
 
-        ' Min and Max throw on an empty sequence. With no father's birth dates the method returns
+        ' Min and Max throw on an empty sequence. With no guardian's birth dates the method returns
         ' early and slot 42 is not written.
         If Not idades.Any() Then Return
 
         Dim minIdade As Integer = idades.Min()
-        ' The bands are built as in Mae_Idade, from the father's ages.
+        ' The bands are built as in Mae_Idade, from the guardians' ages.
         Dim maxIdade As Integer = idades.Max() + 1
         Dim interval As Double = Math.Ceiling((maxIdade - minIdade) / 10)
         If interval < 2 Then interval = 2
@@ -324,9 +324,9 @@ Partial Public Class GraficosCaracterizacaoService
         Next
 
         For Each keyPair In dict
-            Dim total = idades.Count(Function(idade) idade >= keyPair.Key AndAlso idade <= keyPair.Value)
+            Dim total = idades.Count(Function(idade) idade >= keyPair.Key AndAlso idade < keyPair.Value)
             Dim descricao = "[" & keyPair.Key & ", " & keyPair.Value & "["
-            ' The divisor is every student, including those without a father's birth date, so the
+            ' The divisor is every student, including those without a guardian's birth date, so the
             ' band percentages add up to less than 100 when some dates are missing.
             Dim pct = Math.Round(total * 100 / alunos.Count, 1)
             graficoTabela.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = descricao, .Valor = total, .Percentagem = pct})

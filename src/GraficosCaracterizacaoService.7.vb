@@ -63,6 +63,9 @@ Partial Public Class GraficosCaracterizacaoService
         Public Property FK_FormacaoProfissional As Integer
         Public Property FK_SituacaoEmprego As Integer
         Public Property DataNascimento As Date
+        Public Property UseSortableData As Boolean
+        Public Property UseSortableDataUi As Boolean
+        Public Property UseSortableDataEsc As Boolean
     End Class
 
 #End Region

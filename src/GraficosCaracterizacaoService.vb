@@ -33,7 +33,7 @@ Partial Public Class GraficosCaracterizacaoService
 
 
         ' Distinct stops a student listed twice from being loaded twice.
-        Dim alunosIds = alunos.[Select](Function(f) f.id).Distinct
+        Dim alunosIds = alunos.[Select](Function(f) f.PK_IdentAluno).Distinct
 
 
         Dim caracterizacoesW = New Load.Loader(SQL.GetConnectionString(BdItem.Inovar_Mais_Dev__Admin), SQL.GetConnectionString(BdItem.Inovar_Mais_Dev__Base), SQL.GetConnectionString(BdItem.Inovar_Mais_DEV), SQL.GetConnectionString(BdItem.Inovar_Mais_DevServer__Base_MEDIAS), SQL.GetConnectionString(BdItem.Caraterizacao))
@@ -57,17 +57,17 @@ Partial Public Class GraficosCaracterizacaoService
         Dim cService = New ConfigService(anoLectivo)
         ' A config with this questionnaire id must exist for the year. The loop below reads it
         ' without checking for Nothing.
-        Dim configQuestionario As Config.Questionario = cService.GetConfig().FirstOrDefault(Function(f) f.Questionario = questionarioVal)
+        Dim configQuestionario As Config.Questionario = cService.GetConfig().FirstOrDefault(Function(f) f.Id = questionarioVal)
 
 
-        ' Charts are created in Idx order, with Nome breaking ties.
-        For Each perg In configQuestionario.Perguntas.OrderBy(Function(f) f.Idx).ThenBy(Function(f) f.Nome).ToList
+        ' Charts are created in Ordem order, with Codigo breaking ties.
+        For Each perg In configQuestionario.Perguntas.OrderBy(Function(f) f.Ordem).ThenBy(Function(f) f.Codigo).ToList
             If perg.Ativo Then
                 Dim prop = perg.Propriadade
 
                 ' Gathers this question's answers from all students into one flat list; the
                 ' student each answer came from is lost.
-                Dim vals = caracterizacoes.SelectMany(Function(h) h.RepostasMultiEscolha).Where(Function(g) g.Key = prop).Select(Function(c) c.Value).ToList
+                Dim vals = caracterizacoes.SelectMany(Function(h) h.Respostas).Where(Function(g) g.Key = prop).Select(Function(c) c.Value).ToList
 
                 ' Questions created by users take their title and answer type from the config;
                 ' built-in questions use the fixed titles below.
@@ -119,10 +119,10 @@ Partial Public Class GraficosCaracterizacaoService
                         Case "Saúde"
                             ' These answers are passed together with the follow-up answers
                             ' from the other key, so both go into one chart.
-                            Dim valuesList = caracterizacoes.SelectMany(Function(h) h.RepostasMultiEscolha).Where(Function(f) f.Key = "Necessidades").Select(Function(f) f.Value).ToList
+                            Dim valuesList = caracterizacoes.SelectMany(Function(h) h.Respostas).Where(Function(f) f.Key = "Necessidades").Select(Function(f) f.Value).ToList
                             Me.GraficoGenerico(vals, valuesList, "Tens problemas de saúde?", True)
                         Case "Medicação"
-                            Dim valuesList = caracterizacoes.SelectMany(Function(h) h.RepostasMultiEscolha).Where(Function(f) f.Key = "Tomas medicação").Select(Function(f) f.Value).ToList
+                            Dim valuesList = caracterizacoes.SelectMany(Function(h) h.Respostas).Where(Function(f) f.Key = "Tomas medicação").Select(Function(f) f.Value).ToList
                             Me.GraficoGenerico(vals, valuesList, "Tomas alguma medicação habitualmente?", True)
                         Case "Agregado"
                             Me.GraficoGenerico(vals, "Com quem vives habitualmente?", True, False)
@@ -181,7 +181,7 @@ Partial Public Class GraficosCaracterizacaoService
                         Case "Portugues lingua não materna"
                             ' The key used here differs from the property name and is used
                             ' exactly as it stands.
-                            Dim valuesList = caracterizacoes.SelectMany(Function(h) h.RepostasMultiEscolha).Where(Function(f) f.Key = "Portugues_lingua_material").Select(Function(f) f.Value).ToList
+                            Dim valuesList = caracterizacoes.SelectMany(Function(h) h.Respostas).Where(Function(f) f.Key = "Portugues_lingua_material").Select(Function(f) f.Value).ToList
                             Me.Aluno_PLNM(valuesList, "Português é a língua materna?")
                         Case "PC"
                             Me.Aluno_Tens_computador_em_casa("Com computador")
