@@ -74,7 +74,7 @@ Partial Public Class GraficosCaracterizacaoXService
         Next
 
         ' This replaces any chart already stored for this group.
-        dGraficos(GrupoGrafico.NumNegativas) = grafico
+        dGraficos(GraphType.Aluno_Num_de_negativas_no_ano_anterior) = grafico
     End Sub
 
     Private Sub Aluno_Retencoes_no_ano_de_escolaridade_atual(idAno As Integer, anoLetivo As Integer, titulo As String)
@@ -125,7 +125,7 @@ Partial Public Class GraficosCaracterizacaoXService
                              .Valor = numAlunosNaoRetidos,
                              .Percentagem = percentagemNaoRetidos})
 
-        dGraficos(GrupoGrafico.RetidosAnoAtual) = grafico
+        dGraficos(GraphType.Aluno_Retencoes_no_ano_de_escolaridade_atual) = grafico
     End Sub
 
     Private Sub Aluno_Num_de_retencoes(titulo As String)
@@ -157,7 +157,7 @@ Partial Public Class GraficosCaracterizacaoXService
                                  .Percentagem = percentagem})
         Next
 
-        dGraficos(GrupoGrafico.NumRetencoes) = grafico
+        dGraficos(GraphType.Aluno_Num_de_retencoes) = grafico
     End Sub
 
     Private Sub Aluno_Ano_de_escolaridade_das_retencoes(titulo As String)
@@ -196,7 +196,7 @@ Partial Public Class GraficosCaracterizacaoXService
                                  .Percentagem = percentagem})
         Next
 
-        dGraficos(GrupoGrafico.AnoRetencoes) = grafico
+        dGraficos(GraphType.Aluno_Ano_de_escolaridade_das_retencoes) = grafico
     End Sub
 
 #End Region
@@ -223,7 +223,7 @@ Partial Public Class GraficosCaracterizacaoXService
                                  .Percentagem = percentagem})
         Next
 
-        dGraficos(GrupoGrafico.Genero) = grafico
+        dGraficos(GraphType.Aluno_Genero) = grafico
     End Sub
 
     Private Sub Aluno_Nacionalidade(titulo As String)
@@ -232,7 +232,7 @@ Partial Public Class GraficosCaracterizacaoXService
         grafico.Titulo = titulo
 
         Dim idsNacionalidade As IEnumerable(Of Integer) = alunos.Select(Function(j) j.NacionalidadeMisi.GetValueOrDefault()).Distinct
-        Dim dNacionalidades As Dictionary(Of Integer, String) = (New Nacionalidade_MisiCollection).Where(Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI, SubSonic.Comparison.In, idsNacionalidade).Load.ToDictionary(Function(j) j.Pk_NacionalidadeMISI, Function(j) j.Nome)
+        Dim dNacionalidades As Dictionary(Of Integer, String) = (New Nacionalidade_MisiCollection).Where(Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI, SubSonic.Comparison.In, idsNacionalidade).Load.ToDictionary(Function(j) j.Pk_NacionalidadeMISI, Function(j) j.Designacao)
 
         For Each tGroup As IGrouping(Of Integer, Aluno) In alunos.GroupBy(Function(j) j.NacionalidadeMisi.GetValueOrDefault())
             Dim idNacionalidade As Integer = tGroup.Key
@@ -249,7 +249,7 @@ Partial Public Class GraficosCaracterizacaoXService
 
         Next
 
-        dGraficos(GrupoGrafico.PaisNasc) = grafico
+        dGraficos(GraphType.Aluno_Nacionalidade) = grafico
     End Sub
 
     Private Sub Aluno_Idade(titulo As String, anoLetivo As Integer)
@@ -259,7 +259,7 @@ Partial Public Class GraficosCaracterizacaoXService
         grafico.EscondeTituloPercentagem = True
 
         'Calcula a média, minimo e máximo, e lista de idades
-        Dim idades As IEnumerable(Of Integer) = alunos.Select(Function(j) anoLetivo - j.DataNascimento.GetValueOrDefault().Year())
+        Dim idades As IEnumerable(Of Integer) = alunos.Select(Function(j) anoLetivo - j.NASCIMENTO.Year())
         Dim idadeMinima As Integer = idades.Min
         Dim idadeMaxima As Integer = idades.Max
         Dim idadeMedia As Double = Math.Round(idades.Average, 1)
@@ -293,7 +293,7 @@ Partial Public Class GraficosCaracterizacaoXService
                              .Valor = idadeMedia
                              })
 
-        dGraficos(GrupoGrafico.Idade) = grafico
+        dGraficos(GraphType.Aluno_Idade) = grafico
     End Sub
 
     Private Sub Aluno_ASE(titulo As String)
@@ -321,7 +321,7 @@ Partial Public Class GraficosCaracterizacaoXService
                                  .Percentagem = percentagem})
         Next
 
-        dGraficos(GrupoGrafico.Escalao) = grafico
+        dGraficos(GraphType.Aluno_ASE) = grafico
     End Sub
 
 #End Region

@@ -25,7 +25,7 @@ Partial Public Class GraficosCaracterizacaoXService
         Dim dados = New Nacionalidade_MisiCollection() _
          .Where(Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI, SubSonic.Comparison.In, d) _
          .Load() _
-         .ToDictionary(Function(k) k.Pk_NacionalidadeMISI, Function(v) v.Nacionalidade)
+         .ToDictionary(Function(k) k.Pk_NacionalidadeMISI, Function(v) v.Designacao)
 
 
         ' GroupBy keeps the order in which each key first appears, so categories are listed in the
@@ -64,7 +64,7 @@ Partial Public Class GraficosCaracterizacaoXService
         Dim dados = New FormacaoAcademica_MisiCollection() _
         .Where(FormacaoAcademica_Misi.Columns.Pk_FormacaoAcademicaMISI, SubSonic.Comparison.In, d) _
         .Load() _
-        .ToDictionary(Function(k) k.Pk_FormacaoAcademicaMISI, Function(v) v.des_FormacaoAcademica)
+        .ToDictionary(Function(k) k.Pk_FormacaoAcademicaMISI, Function(v) v.Designacao)
 
 
         For Each o In alunos.GroupBy(Function(a) a.f_FormacaoAcademicaMae)
@@ -97,7 +97,7 @@ Partial Public Class GraficosCaracterizacaoXService
         Dim dados = New SituacaoEmprego_MisiCollection() _
              .Where(SituacaoEmprego_Misi.Columns.Pk_SituacaoEmpregoMISI, SubSonic.Comparison.In, d) _
              .Load() _
-             .ToDictionary(Function(k) k.Pk_SituacaoEmpregoMISI, Function(v) v.SituacaoEmprego)
+             .ToDictionary(Function(k) k.Pk_SituacaoEmpregoMISI, Function(v) v.Designacao)
 
         For Each o In alunos.GroupBy(Function(a) a.f_SituacaoEmpregoMae)
             Dim idx As Integer = o.Key
@@ -244,7 +244,7 @@ Partial Public Class GraficosCaracterizacaoXService
         Dim dados = New Nacionalidade_MisiCollection() _
              .Where(Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI, SubSonic.Comparison.In, d) _
              .Load() _
-             .ToDictionary(Function(k) k.Pk_NacionalidadeMISI, Function(v) v.Nacionalidade)
+             .ToDictionary(Function(k) k.Pk_NacionalidadeMISI, Function(v) v.Designacao)
 
         For Each o In alunos.GroupBy(Function(a) a.f_NacionalidadeEE)
             Dim idx As Integer = o.Key
@@ -276,7 +276,7 @@ Partial Public Class GraficosCaracterizacaoXService
         Dim dados = New FormacaoAcademica_MisiCollection() _
          .Where(FormacaoAcademica_Misi.Columns.Pk_FormacaoAcademicaMISI, SubSonic.Comparison.In, d) _
          .Load() _
-         .ToDictionary(Function(k) k.Pk_FormacaoAcademicaMISI, Function(v) v.des_FormacaoAcademica)
+         .ToDictionary(Function(k) k.Pk_FormacaoAcademicaMISI, Function(v) v.Designacao)
 
 
         For Each o In alunos.GroupBy(Function(a) a.f_FormacaoAcademicaEE)
@@ -309,7 +309,7 @@ Partial Public Class GraficosCaracterizacaoXService
         Dim dados = New SituacaoEmprego_MisiCollection() _
                    .Where(SituacaoEmprego_Misi.Columns.Pk_SituacaoEmpregoMISI, SubSonic.Comparison.In, d) _
                    .Load() _
-                   .ToDictionary(Function(k) k.Pk_SituacaoEmpregoMISI, Function(v) v.SituacaoEmprego)
+                   .ToDictionary(Function(k) k.Pk_SituacaoEmpregoMISI, Function(v) v.Designacao)
 
         For Each o In alunos.GroupBy(Function(a) a.f_SituacaoEmpregoEE)
             Dim idx As Integer = o.Key

@@ -134,6 +134,7 @@ String.Join(", ", (From al As Aluno In alunos.FindAll(Function(x) x.App = AppIte
 SQL.GetBdName(BdItem.Alunos) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno left join " & SQL.GetBdName(BdItem.Alunos) & ".dbo.D_EncarregadoEducacao ee on FK_EncarregadoEducacao = ee.PK_EncarregadoEducacao where FK_Turma in (" & lIdsTurma.ToCsv() & ") and FK_SituacaoDaMatricula in (1, 6, 8)").ToTypedList(Of Aluno)()
 
         aux2.ForEach(Sub(x)
+                         x.App = AppItem.Inovar
                          ' A zero employment situation is stored as 9998, so later grouping sees
                          ' 9998 and never 0.
                          If x.FK_SituacaoEmprego = 0 Then
@@ -158,6 +159,7 @@ SQL.GetBdName(BdItem.Alunos) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno 
 SQL.GetBdName(BdItem.Alunos) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno   left join  D_EncarregadoEducacao ee on EncarregadoEducacao = ee.PK_EncarregadoEducacao   where FK_Turma in (" & lIdsTurma.ToCsv() & ") and FK_SituacaoMatricula = 1").ToTypedList(Of Aluno)()
 
         aux.ForEach(Sub(x)
+                        x.App = AppItem.Profissional
                         If x.FK_SituacaoEmprego = 0 Then
                             x.FK_SituacaoEmprego = 9998
                         End If
@@ -173,7 +175,7 @@ SQL.GetBdName(BdItem.Alunos) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno 
 
     End Function
 
-    Public Function CalculaIdade(ByVal dn As DateTime, ByVal outraData As DateTime) As Integer
+    Public Shared Function CalculaIdade(ByVal dn As DateTime, ByVal outraData As DateTime) As Integer
         Dim idade As Integer = outraData.Year - dn.Year
         ' One year is taken off until the birthday is reached in that year. For example, born
         ' 2000-05-10 and measured on 2020-05-09 gives 19. Someone born on 29 February is not yet a

@@ -46,6 +46,71 @@ Partial Public Class GraficosCaracterizacaoXService
         Public Property DataNascimento As Date
 
         Public Property App As InovarMais.Core.Shared.AppItem
+
+        ' Filled by GetDadosBase, GetDadosPAI and GetDadosMAE from the loaded columns.
+        Public Property IdAluno As Integer
+        Public Property Fk_TipoEnsino As Sifc.EnsinosBasicos
+        Public Property Genero As String
+        Public Property NacionalidadeMisi As Integer?
+        Public Property NumInternoEscalao As String
+        Public Property Ensino_articulado As Boolean?
+        Public Property Tem_necessidades_especiais As Boolean
+        Public Property Tem_pc As Boolean
+        Public Property Tem_internet As Boolean
+        Public Property f_ParentescoEE As Integer
+        Public Property f_NacionalidadeEE As Integer
+        Public Property f_FormacaoAcademicaEE As Integer
+        Public Property f_SituacaoEmpregoEE As Integer
+        Public Property EE_Idade As Integer
+        Public Property FK_Nacionalidade_Pai As Integer
+        Public Property Form_academica_Pai As Integer
+        Public Property SituacaoEmprego_Pai As Integer
+        Public Property Idade_pai As Integer
+        Public Property f_NacionalidadeMae As Integer
+        Public Property f_FormacaoAcademicaMae As Integer
+        Public Property f_SituacaoEmpregoMae As Integer
+        Public Property MaeIdadeCalculada As Integer?
+
+        ''' <summary>
+        ''' The student and the guardian. The guardian's age is 0 when the birth date is unknown.
+        ''' </summary>
+        Public Sub GetDadosBase()
+            IdAluno = PK_IdentAluno
+            Fk_TipoEnsino = If(App = InovarMais.Core.Shared.AppItem.Profissional, Sifc.EnsinosBasicos.PROFISSIONAL, Sifc.EnsinosBasicos.REGULAR)
+            Genero = SEXO
+            NacionalidadeMisi = ID_Nacionalidade
+            NumInternoEscalao = EscalaoAse
+            Ensino_articulado = AlunoComEnsinoArticulado
+            Tem_necessidades_especiais = AlunoComNEE
+            Tem_pc = TemComputador
+            Tem_internet = TemInternet
+            f_ParentescoEE = Tipo
+            f_NacionalidadeEE = FK_Nacionalidade
+            f_FormacaoAcademicaEE = FK_FormacaoProfissional
+            f_SituacaoEmpregoEE = FK_SituacaoEmprego
+            EE_Idade = If(DataNascimento = Date.MinValue, 0, CalculaIdade(DataNascimento, Date.Today))
+        End Sub
+
+        ''' <summary>
+        ''' The father. His age is 0 when the birth date is unknown.
+        ''' </summary>
+        Public Sub GetDadosPAI()
+            FK_Nacionalidade_Pai = ID_Nacionalidade_Pai
+            Form_academica_Pai = Codigo_Nivel_Pai
+            SituacaoEmprego_Pai = ID_SituacaoEmp_Pai
+            Idade_pai = If(DataNascimento_Pai = Date.MinValue, 0, CalculaIdade(DataNascimento_Pai, Date.Today))
+        End Sub
+
+        ''' <summary>
+        ''' The mother. Her age is Nothing when the birth date is unknown.
+        ''' </summary>
+        Public Sub GetDadosMAE()
+            f_NacionalidadeMae = ID_Nacionalidade_Mae
+            f_FormacaoAcademicaMae = Codigo_Nivel_Mae
+            f_SituacaoEmpregoMae = ID_SituacaoEmp_Mae
+            MaeIdadeCalculada = If(DataNascimento_Mae = Date.MinValue, CType(Nothing, Integer?), CalculaIdade(DataNascimento_Mae, Date.Today))
+        End Sub
+
     End Class
 
 #End Region
