@@ -1,0 +1,44 @@
+Imports Npgsql
+Imports InovarMais.Core
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' The test database: PLANODETURMA_DB names it (the README's test command sets it), and each test
+''' writes its own rows into the tables of db/schema.sql.
+''' </summary>
+Public Module BaseDeDados
+
+    Public ReadOnly Property Ligacao As String = Environment.GetEnvironmentVariable("PLANODETURMA_DB")
+
+    ''' <summary>
+    ''' Points BdItem.BO2 and BdItem.Profissional at their schemas for the service about to run;
+    ''' every other database stays on PLANODETURMA_DB.
+    ''' </summary>
+    Public Sub Configurar(esquemaBO2 As String, esquemaProfissional As String)
+        Environment.SetEnvironmentVariable("PLANODETURMA_DB_BO2", ComEsquema(esquemaBO2))
+        Environment.SetEnvironmentVariable("PLANODETURMA_DB_PROFISSIONAL", ComEsquema(esquemaProfissional))
+        SQL.Q(Ligacao, "do $$ declare t text; begin for t in select schemaname || '.' || tablename from pg_tables where schemaname in ('dbo', 'inovar', 'profissional') loop execute 'truncate ' || t; end loop; end $$")
+    End Sub
+
+    Private Function ComEsquema(esquema As String) As String
+        If esquema Is Nothing Then Return Nothing
+        Return New NpgsqlConnectionStringBuilder(Ligacao) With {.SearchPath = esquema & ",dbo"}.ConnectionString
+    End Function
+
+    Public Sub Executar(comandos As String, ParamArray valores() As Object)
+        SQL.Q(Ligacao, comandos, valores.Select(Function(v) If(v, DBNull.Value)).ToArray())
+    End Sub
+
+    ''' <summary>
+    ''' The rows of a table as "description number percentage".
+    ''' </summary>
+    Public Function Linhas(tabela As Relatorios.Alunos.Subreport_TabelaCaracterizacaoDaTurma.Tabela) As String()
+        Return tabela.LinhasDaTabela.Select(Function(l) l.Descricao & " " & l.Numero & " " & l.Percentagem.ToString(Globalization.CultureInfo.InvariantCulture)).ToArray()
+    End Function
+
+    Public Function Tabelas(relatorio As Telerik.Reporting.Report) As Dictionary(Of String, Relatorios.Alunos.Subreport_TabelaCaracterizacaoDaTurma.Tabela)
+        Return CType(relatorio.DataSource, List(Of Relatorios.Alunos.Subreport_TabelaCaracterizacaoDaTurma.Tabela)).ToDictionary(Function(t) t.Titulo)
+    End Function
+
+End Module
