@@ -26,6 +26,22 @@ Public Module BaseDeDados
         Return New NpgsqlConnectionStringBuilder(Ligacao) With {.SearchPath = esquema & ",dbo"}.ConnectionString
     End Function
 
+    ''' <summary>
+    ''' The questionnaire of the tests, the one-class service's default.
+    ''' </summary>
+    Public Const Questionario As String = "994DE5B7-023B-4505-A3C0-F2693879F9C9"
+
+    ''' <summary>
+    ''' An active question of the 2024 questionnaire; with an answer type, one created by a user.
+    ''' </summary>
+    Public Sub Pergunta(ordem As Integer, propriedade As String, Optional tipo As String = Nothing, Optional legenda As String = Nothing, Optional intervalo As String = Nothing)
+        Executar("insert into dbo.Caracterizacao_Pergunta values (2024, $1, $2, $3, $4, $5, true, $6, $7, $8)", Questionario, "P" & ordem, ordem, propriedade, legenda, tipo IsNot Nothing, tipo, intervalo)
+    End Sub
+
+    Public Sub Resposta(aluno As Integer, tipoDeEnsino As String, chave As String, valor As String)
+        Executar("insert into dbo.Caracterizacao_Resposta values ($1, 2024, $2, $3, $4, $5)", aluno, tipoDeEnsino, Questionario, chave, valor)
+    End Sub
+
     Public Sub Executar(comandos As String, ParamArray valores() As Object)
         SQL.Q(Ligacao, comandos, valores.Select(Function(v) If(v, DBNull.Value)).ToArray())
     End Sub

@@ -3,8 +3,6 @@ Imports InovarDal.DataStructRegular
 
 Public Class GraficosCaracterizacaoServiceTests
 
-    Private Const Questionario As String = "994DE5B7-023B-4505-A3C0-F2693879F9C9"
-
     Public Sub New()
         ' This service reads its Inovar and "Profissional" databases with the regular shape, BO2
         ' with the vocational one.
@@ -12,14 +10,6 @@ Public Class GraficosCaracterizacaoServiceTests
         Executar("insert into inovar.M_Turma values (1, 2024, 7, 7);
             insert into dbo.I_IdentAluno (PK_IdentAluno, SEXO, NASCIMENTO) values (1, 'M', '2011-03-01'), (2, 'F', '2011-05-01'), (3, 'F', '2010-01-01');
             insert into inovar.M_Matricula values (11, 1, 1, 1, 101), (12, 2, 1, 6, 102), (13, 3, 1, 8, 103), (14, 4, 1, 7, null);")
-    End Sub
-
-    Private Shared Sub Pergunta(ordem As Integer, propriedade As String, Optional tipo As String = Nothing, Optional legenda As String = Nothing, Optional intervalo As String = Nothing)
-        Executar("insert into dbo.Caracterizacao_Pergunta values (2024, $1, $2, $3, $4, $5, true, $6, $7, $8)", Questionario, "P" & ordem, ordem, propriedade, legenda, tipo IsNot Nothing, tipo, intervalo)
-    End Sub
-
-    Private Shared Sub Resposta(aluno As Integer, chave As String, valor As String)
-        Executar("insert into dbo.Caracterizacao_Resposta values ($1, 2024, 'Academica', $2, $3, $4)", aluno, Questionario, chave, valor)
     End Sub
 
     Private Shared Function Gerar(app As AppItem) As GraficosCaracterizacaoService
@@ -32,13 +22,13 @@ Public Class GraficosCaracterizacaoServiceTests
         Pergunta(2, "Desportos", "SeleçãoMultipla", "Desportos favoritos")
         Pergunta(3, "Horas", "Intervalar", "Horas de estudo", "{""0"":""1"",""1"":""3""}")
         Pergunta(4, "Sexo")
-        Resposta(1, "Agregado", "[""Pais""]")
-        Resposta(2, "Agregado", "[""Pais""]")
-        Resposta(3, "Agregado", "[""Avós""]")
-        Resposta(1, "Desportos", "[""Futebol"",""Natação""]")
-        Resposta(2, "Desportos", "[""Futebol""]")
-        Resposta(1, "Horas", "0")
-        Resposta(2, "Horas", "1")
+        Resposta(1, "Academica", "Agregado", "[""Pais""]")
+        Resposta(2, "Academica", "Agregado", "[""Pais""]")
+        Resposta(3, "Academica", "Agregado", "[""Avós""]")
+        Resposta(1, "Academica", "Desportos", "[""Futebol"",""Natação""]")
+        Resposta(2, "Academica", "Desportos", "[""Futebol""]")
+        Resposta(1, "Academica", "Horas", "0")
+        Resposta(2, "Academica", "Horas", "1")
         Dim servico = Gerar(AppItem.Regular)
 
         Dim plano = CType(servico.GenerateRpt("2024/2025", "Ana", "Escola", "7A", "Caracterização"), Relatorios.Alunos.Subreport_CaracterizacaoDaTurma)
@@ -62,8 +52,8 @@ Public Class GraficosCaracterizacaoServiceTests
         Pergunta(1, "Agregado")
         Pergunta(2, "Horas de descanso")
         Dim opcoes = "[" & String.Join(",", Enumerable.Range(0, 15).Select(Function(i) """" & ChrW(AscW("A") + i) & """")) & "]"
-        Resposta(1, "Agregado", opcoes)
-        Resposta(1, "Horas de descanso", opcoes)
+        Resposta(1, "Academica", "Agregado", opcoes)
+        Resposta(1, "Academica", "Horas de descanso", opcoes)
 
         Dim t = Tabelas(Gerar(AppItem.Regular).GenerateRpt("2024/2025", "Ana", "Escola", "7A", ""))
 

@@ -2,8 +2,6 @@ Imports InovarMais.Core.Shared
 
 Public Class GraficosCaracterizacaoXServiceTests
 
-    Private Const Questionario As String = "Q-X"
-
     Public Sub New()
         ' This service reads Inovar with the regular shape and Profissional with the vocational one.
         Configurar(Nothing, "profissional")
@@ -17,14 +15,6 @@ Public Class GraficosCaracterizacaoXServiceTests
             insert into profissional.M_Matricula values (13, 3, 1, 103), (14, 4, 1, 104);
             insert into dbo.Parentesco_Misi values (1, 'Mãe'), (2, 'Pai');")
         Executar("insert into dbo.D_EncarregadoEducacao (PK_EncarregadoEducacao, Tipo, DataNascimento) values (101, 1, $1), (102, 1, $1), (103, 2, $1), (104, 1, $1)", Date.Today.AddYears(-40))
-    End Sub
-
-    Private Shared Sub Pergunta(ordem As Integer, propriedade As String, Optional tipo As String = Nothing, Optional legenda As String = Nothing, Optional intervalo As String = Nothing)
-        Executar("insert into dbo.Caracterizacao_Pergunta values (2024, $1, $2, $3, $4, $5, true, $6, $7, $8)", Questionario, "P" & ordem, ordem, propriedade, legenda, tipo IsNot Nothing, tipo, intervalo)
-    End Sub
-
-    Private Shared Sub Resposta(aluno As Integer, tipoDeEnsino As String, chave As String, valor As String)
-        Executar("insert into dbo.Caracterizacao_Resposta values ($1, 2024, $2, $3, $4, $5)", aluno, tipoDeEnsino, Questionario, chave, valor)
     End Sub
 
     Private Shared Function Gerar(ParamArray turmas() As Integer) As IGraficosCaracterizacaoX
