@@ -42,6 +42,11 @@ Public Module BaseDeDados
         Executar("insert into dbo.Caracterizacao_Resposta values ($1, 2024, $2, $3, $4, $5)", aluno, tipoDeEnsino, Questionario, chave, valor)
     End Sub
 
+    ''' <summary>
+    ''' One answer that chose fifteen options, "A" to "O", past every chart's cap.
+    ''' </summary>
+    Public ReadOnly Property QuinzeOpcoes As String = "[" & String.Join(",", Enumerable.Range(0, 15).Select(Function(i) """" & ChrW(AscW("A") + i) & """")) & "]"
+
     Public Sub Executar(comandos As String, ParamArray valores() As Object)
         SQL.Q(Ligacao, comandos, valores.Select(Function(v) If(v, DBNull.Value)).ToArray())
     End Sub

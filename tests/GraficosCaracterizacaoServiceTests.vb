@@ -51,9 +51,8 @@ Public Class GraficosCaracterizacaoServiceTests
     Public Sub ManageOutros_CapsPiesAt12AndBarsAt10Rows()
         Pergunta(1, "Agregado")
         Pergunta(2, "Horas de descanso")
-        Dim opcoes = "[" & String.Join(",", Enumerable.Range(0, 15).Select(Function(i) """" & ChrW(AscW("A") + i) & """")) & "]"
-        Resposta(1, "Academica", "Agregado", opcoes)
-        Resposta(1, "Academica", "Horas de descanso", opcoes)
+        Resposta(1, "Academica", "Agregado", QuinzeOpcoes)
+        Resposta(1, "Academica", "Horas de descanso", QuinzeOpcoes)
 
         Dim t = Tabelas(Gerar(AppItem.Regular).GenerateRpt("2024/2025", "Ana", "Escola", "7A", ""))
 

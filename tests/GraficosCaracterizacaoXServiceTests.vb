@@ -69,7 +69,7 @@ Public Class GraficosCaracterizacaoXServiceTests
     <Fact>
     Public Sub ManageOutros_PastTheCapKeepsOnlySimAndNao()
         Pergunta(1, "Agregado")
-        Resposta(1, "CFAE", "Agregado", "[" & String.Join(",", Enumerable.Range(0, 15).Select(Function(i) """" & ChrW(AscW("A") + i) & """")) & "]")
+        Resposta(1, "CFAE", "Agregado", QuinzeOpcoes)
         Resposta(2, "CFAE", "Agregado", "[""Sim""]")
         Resposta(3, "Profissional", "Agregado", "[""Sim""]")
 

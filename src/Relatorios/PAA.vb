@@ -35,6 +35,21 @@ Namespace Global.Relatorios.PAA.Classes
         End Sub
     End Class
 
+    ''' <summary>
+    ''' A page whose formula is set with SetFormula.
+    ''' </summary>
+    Public MustInherit Class RelatorioPAA(Of TFormula)
+        Inherits RelatorioPAA
+
+        Protected Sub New(comCabecalho As Boolean, cabecalho As Construtor)
+            MyBase.New(comCabecalho, cabecalho)
+        End Sub
+
+        Public Sub SetFormula(formula As TFormula)
+            DataSource = formula
+        End Sub
+    End Class
+
 End Namespace
 
 Namespace Global.Relatorios.PAA
@@ -70,14 +85,10 @@ Namespace Global.Relatorios.PAA
     End Class
 
     Public Class PAA_002Global
-        Inherits Classes.RelatorioPAA
+        Inherits Classes.RelatorioPAA(Of PAA_002Global.Formula)
 
         Public Sub New(comCabecalho As Boolean, cabecalho As Classes.Construtor)
             MyBase.New(comCabecalho, cabecalho)
-        End Sub
-
-        Public Sub SetFormula(formula As Formula)
-            DataSource = formula
         End Sub
 
         Public Class Formula
@@ -85,14 +96,10 @@ Namespace Global.Relatorios.PAA
     End Class
 
     Public Class PAA_002TabelaEstatistica
-        Inherits Classes.RelatorioPAA
+        Inherits Classes.RelatorioPAA(Of PAA_002TabelaEstatistica.formula)
 
         Public Sub New(comCabecalho As Boolean, cabecalho As Classes.Construtor)
             MyBase.New(comCabecalho, cabecalho)
-        End Sub
-
-        Public Sub SetFormula(formula As formula)
-            DataSource = formula
         End Sub
 
         Public Class formula
@@ -100,14 +107,10 @@ Namespace Global.Relatorios.PAA
     End Class
 
     Public Class PAA_002Graficos
-        Inherits Classes.RelatorioPAA
+        Inherits Classes.RelatorioPAA(Of PAA_002Graficos.formula)
 
         Public Sub New(comCabecalho As Boolean, cabecalho As Classes.Construtor)
             MyBase.New(comCabecalho, cabecalho)
-        End Sub
-
-        Public Sub SetFormula(formula As formula)
-            DataSource = formula
         End Sub
 
         Public Class formula
@@ -115,14 +118,10 @@ Namespace Global.Relatorios.PAA
     End Class
 
     Public Class PAA_002Graficos_BarrasStackadas
-        Inherits Classes.RelatorioPAA
+        Inherits Classes.RelatorioPAA(Of PAA_002Graficos_BarrasStackadas.formula)
 
         Public Sub New(comCabecalho As Boolean, cabecalho As Classes.Construtor)
             MyBase.New(comCabecalho, cabecalho)
-        End Sub
-
-        Public Sub SetFormula(formula As formula)
-            DataSource = formula
         End Sub
 
         Public Class formula
