@@ -28,7 +28,8 @@ Module Program
         Next
 
         ' The one-class service reads "Profissional" with the regular shape and BO2 with the
-        ' vocational one; the several-classes service reads Profissional with the vocational one.
+        ' vocational one; the several-classes service reads Profissional and BO2 with the
+        ' vocational one.
         Configurar("PLANODETURMA_DB_BO2", "profissional")
         Dim umaTurma As New PlanoDeTurma.GraficosCaracterizacaoService(1, AppItem.Regular, New InovarDal.DataStructRegular.ConfigTurmaCaracterizacao())
         Escrever("GraficosCaracterizacaoService.GenerateRpt", umaTurma.GenerateRpt("2024/2025", "Ana Silva", "Escola Básica", "7.º A", "Caracterização da turma"))

@@ -5,15 +5,21 @@ Public Class GraficosCaracterizacaoServiceTests
 
     Public Sub New()
         ' This service reads its Inovar and "Profissional" databases with the regular shape, BO2
-        ' with the vocational one.
+        ' with the vocational one. Class 1 is regular; class 2, with the same students, is only in
+        ' the vocational schema.
         Configurar("profissional", Nothing)
         Executar("insert into inovar.M_Turma values (1, 2024, 7, 7);
             insert into dbo.I_IdentAluno (PK_IdentAluno, SEXO, NASCIMENTO) values (1, 'M', '2011-03-01'), (2, 'F', '2011-05-01'), (3, 'F', '2010-01-01');
-            insert into inovar.M_Matricula values (11, 1, 1, 1, 101), (12, 2, 1, 6, 102), (13, 3, 1, 8, 103), (14, 4, 1, 7, null);")
+            insert into inovar.M_Matricula values (11, 1, 1, 1, 101), (12, 2, 1, 6, 102), (13, 3, 1, 8, 103), (14, 4, 1, 7, null);
+            insert into profissional.M_Turma values (2, 2024, 7);
+            insert into profissional.M_OfertaCurricular values (21, 2, null);
+            insert into profissional.M_OfertaTurno values (31, 21);
+            insert into profissional.M_LinhaMatricula values (11, 31), (12, 31), (13, 31);
+            insert into profissional.M_Matricula values (11, 1, 1, null), (12, 2, 1, null), (13, 3, 1, null);")
     End Sub
 
-    Private Shared Function Gerar(app As AppItem) As GraficosCaracterizacaoService
-        Return New GraficosCaracterizacaoService(1, app, New ConfigTurmaCaracterizacao())
+    Private Shared Function Gerar(app As AppItem, Optional turma As Integer = 1) As GraficosCaracterizacaoService
+        Return New GraficosCaracterizacaoService(turma, app, New ConfigTurmaCaracterizacao())
     End Function
 
     <Fact>
@@ -48,6 +54,19 @@ Public Class GraficosCaracterizacaoServiceTests
     End Sub
 
     <Fact>
+    Public Sub GenerateRpt_ReadsAVocationalClassFromTheVocationalSchema()
+        Pergunta(1, "Agregado")
+        Pergunta(2, "Sexo")
+        Resposta(1, "Profissional", "Agregado", "[""Pais""]")
+        Resposta(2, "Academica", "Agregado", "[""Avós""]")
+
+        Dim t = Tabelas(Gerar(AppItem.Profissional, 2).GenerateRpt("2024/2025", "Ana", "Escola", "10P", ""))
+
+        Assert.Equal({"Sem resposta 2 66.7", "Pais 1 33.3"}, Linhas(t("Com quem vives habitualmente?")))
+        Assert.Equal({"Raparigas 2 66.7", "Rapazes 1 33.3"}, Linhas(t("Género")))
+    End Sub
+
+    <Fact>
     Public Sub ManageOutros_CapsPiesAt12AndBarsAt10Rows()
         Pergunta(1, "Agregado")
         Pergunta(2, "Horas de descanso")
@@ -72,18 +91,13 @@ Public Class GraficosCaracterizacaoServiceTests
         Pergunta(2, "Retenções no ano de escolaridade atual")
         Pergunta(3, "Nº de retenções")
         Pergunta(4, "Ano de escolaridade das retenções")
-        ' The characterisation app reads its students from BO2, the vocational database.
-        Executar("insert into profissional.M_OfertaCurricular values (21, 1, null);
-            insert into profissional.M_OfertaTurno values (31, 21);
-            insert into profissional.M_LinhaMatricula values (11, 31), (12, 31), (13, 31);
-            insert into profissional.M_Matricula values (11, 1, 1, null), (12, 2, 1, null), (13, 3, 1, null);
-            insert into inovar.C_Disciplina values (1, 'Matemática'), (2, 'Português');
+        Executar("insert into inovar.C_Disciplina values (1, 'Matemática'), (2, 'Português');
             insert into inovar.M_NotaFinal values (1, 2023, 1, 2), (1, 2023, 2, 4), (2, 2023, 1, 3), (2, 2023, 2, 5), (3, 2022, 1, 1);
             insert into dbo.D_PercursoEscolarAluno values (1, 6, 2022), (1, 7, 2023), (1, 7, 2024), (2, 6, 2023), (2, 7, 2024), (3, 7, 2024), (3, 7, 2025);
             insert into dbo.NomeAnoEscolar values (7, '7.º ano');")
 
         Dim regular = Tabelas(Gerar(AppItem.Regular).GenerateRpt("2024/2025", "Ana", "Escola", "7A", ""))
-        Dim caracterizacao = Tabelas(Gerar(AppItem.caracterizacao).GenerateRpt("2024/2025", "Ana", "Escola", "7A", ""))
+        Dim caracterizacao = Tabelas(Gerar(AppItem.caracterizacao, 2).GenerateRpt("2024/2025", "Ana", "Escola", "7A", ""))
 
         Assert.Empty(regular)
         Assert.Equal({"0 2 100", "1 1 50"}, Linhas(caracterizacao("Nº de negativas no ano anterior")))

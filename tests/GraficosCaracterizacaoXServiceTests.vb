@@ -3,8 +3,9 @@ Imports InovarMais.Core.Shared
 Public Class GraficosCaracterizacaoXServiceTests
 
     Public Sub New()
-        ' This service reads Inovar with the regular shape and Profissional with the vocational one.
-        Configurar(Nothing, "profissional")
+        ' This service reads Inovar with the regular shape, Profissional and BO2 (the vocational
+        ' classes) with the vocational one.
+        Configurar("profissional", "profissional")
         Executar("insert into inovar.M_Turma values (1, 2024, 7, 7);
             insert into profissional.M_Turma values (2, 2024, 10);
             insert into dbo.I_IdentAluno (PK_IdentAluno, SEXO, NASCIMENTO) values (1, 'M', '2011-03-01'), (2, 'F', '2010-06-01'), (3, 'F', '2008-01-01'), (4, 'M', '2008-05-01');

@@ -32,7 +32,7 @@ Namespace Global.InovarProfissionalDAL.DAL
         Inherits InovarDal.DALENSINOBASICO.Turma
 
         Public Sub New(id As Integer)
-            MyBase.New(id, BdItem.Profissional)
+            MyBase.New(id, BdItem.BO2)
         End Sub
     End Class
 
