@@ -100,7 +100,7 @@ Public Class GraficosCaracterizacaoServiceTests
         Dim caracterizacao = Tabelas(Gerar(AppItem.caracterizacao, 2).GenerateRpt("2024/2025", "Ana", "Escola", "7A", ""))
 
         Assert.Empty(regular)
-        Assert.Equal({"0 2 100", "1 1 50"}, Linhas(caracterizacao("Nº de negativas no ano anterior")))
+        Assert.Equal({"0 2 66.7", "1 1 33.3"}, Linhas(caracterizacao("Nº de negativas no ano anterior")))
         Assert.Equal("Matemática", caracterizacao("Nº de negativas no ano anterior").DadosDoGrafico.Single().FieldName)
         Assert.Equal({"Não 2 66.7", "Sim 1 33.3"}, Linhas(caracterizacao("Retenções no ano de escolaridade atual")))
         Assert.Equal({"0 1 33.3", "1 2 66.7"}, Linhas(caracterizacao("Nº de retenções")).OrderBy(Function(l) l))

@@ -55,6 +55,7 @@ Public Class GraficosCaracterizacaoXServiceTests
     <Fact>
     Public Sub Answers_AreReadWithTheTeachingTypeOfEachClass()
         Pergunta(1, "Agregado")
+        Pergunta(2, "Nº de negativas no ano anterior")
         Resposta(1, "CFAE", "Agregado", "[""Pais""]")
         Resposta(1, "Academica", "Agregado", "[""Tios""]")
         Resposta(3, "Profissional", "Agregado", "[""Avós""]")
@@ -65,6 +66,7 @@ Public Class GraficosCaracterizacaoXServiceTests
 
         Assert.Equal({"Pais 1 50", "Sem resposta 1 50"}, Linhas(regular("Com quem vives habitualmente?")))
         Assert.Equal({"Avós 1 50", "Sem resposta 1 50"}, Linhas(profissional("Com quem vives habitualmente?")))
+        Assert.Equal({"0 2 100"}, Linhas(profissional("Nº de negativas no ano anterior")))
     End Sub
 
     <Fact>

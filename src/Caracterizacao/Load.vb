@@ -34,11 +34,13 @@ Namespace Global.Caracterizacao.Load
     Public Class NotasDoRegularLoader
 
         ''' <summary>
-        ''' For each given student with final grades that year, how many of them are negative.
+        ''' For every given student (0 when none, or when the student has no final grades that year),
+        ''' how many of the final grades that year are negative.
         ''' </summary>
         Public Shared Function GetNegativas(alunoIds As IEnumerable(Of Integer), anoLectivo As Integer) As Dictionary(Of Integer, Integer)
             Dim linhas = SQL.Q(BdItem.Inovar, "select FK_Aluno, count(*) filter (where Nota < 3) as Negativas from M_NotaFinal where FK_Aluno = any($1) and AnoLectivo = $2 group by FK_Aluno", alunoIds.ToArray(), anoLectivo)
-            Return linhas.Rows.Cast(Of DataRow)().ToDictionary(Function(l) l.Try("FK_Aluno", 0), Function(l) l.Try("Negativas", 0))
+            Dim negativas = linhas.Rows.Cast(Of DataRow)().ToDictionary(Function(l) l.Try("FK_Aluno", 0), Function(l) l.Try("Negativas", 0))
+            Return alunoIds.Distinct().ToDictionary(Function(id) id, Function(id) negativas.Try(id, 0))
         End Function
 
         ''' <summary>
