@@ -39,8 +39,7 @@ Namespace Global.Caracterizacao.Load
         ''' </summary>
         Public Shared Function GetNegativas(alunoIds As IEnumerable(Of Integer), anoLectivo As Integer) As Dictionary(Of Integer, Integer)
             Dim linhas = SQL.Q(BdItem.Inovar, "select FK_Aluno, count(*) filter (where Nota < 3) as Negativas from M_NotaFinal where FK_Aluno = any($1) and AnoLectivo = $2 group by FK_Aluno", alunoIds.ToArray(), anoLectivo)
-            Dim negativas = linhas.Rows.Cast(Of DataRow)().ToDictionary(Function(l) l.Try("FK_Aluno", 0), Function(l) l.Try("Negativas", 0))
-            Return alunoIds.Distinct().ToDictionary(Function(id) id, Function(id) negativas.Try(id, 0))
+            Return ContagemPorAluno(alunoIds, linhas, "Negativas")
         End Function
 
         ''' <summary>
@@ -72,9 +71,18 @@ Namespace Global.Caracterizacao.Load
         ''' </summary>
         Public Shared Function HashHistoricoGlobal(alunoIds As IEnumerable(Of Integer)) As Dictionary(Of Integer, Integer)
             Dim linhas = SQL.Q(BdItem.SIGE, "select FK_Aluno, count(FK_AnoEscolar) - count(distinct FK_AnoEscolar) as Repetidos from D_PercursoEscolarAluno where FK_Aluno = any($1) group by FK_Aluno", alunoIds.ToArray())
-            Dim repetidos = linhas.Rows.Cast(Of DataRow)().ToDictionary(Function(l) l.Try("FK_Aluno", 0), Function(l) l.Try("Repetidos", 0))
-            Return alunoIds.Distinct().ToDictionary(Function(id) id, Function(id) repetidos.Try(id, 0))
+            Return ContagemPorAluno(alunoIds, linhas, "Repetidos")
         End Function
     End Class
+
+    Friend Module Contagens
+        ''' <summary>
+        ''' The count in coluna of each given student's row (FK_Aluno), 0 for a student with no row.
+        ''' </summary>
+        Public Function ContagemPorAluno(alunoIds As IEnumerable(Of Integer), linhas As DataTable, coluna As String) As Dictionary(Of Integer, Integer)
+            Dim contagens = linhas.Rows.Cast(Of DataRow)().ToDictionary(Function(l) l.Try("FK_Aluno", 0), Function(l) l.Try(coluna, 0))
+            Return alunoIds.Distinct().ToDictionary(Function(id) id, Function(id) contagens.Try(id, 0))
+        End Function
+    End Module
 
 End Namespace
