@@ -39,9 +39,10 @@ Partial Public Class GraficosCaracterizacaoService
                 Dim restoList As List(Of GraficoETabela.ItemGrafico) = kvp.Value.DSGrafico.Skip(maxC - 1).Take(kvp.Value.DSGrafico.Count - (maxC - 1)).ToList()
                 Dim naoTerei As GraficoETabela.ItemGrafico = restoList.First
                 Dim listaSemNenhum As List(Of GraficoETabela.ItemGrafico) = restoList.FindAll(Function(x) x.Value = 0)
+                ' Items with no count are taken out of the group, so its total is the sum of the
+                ' real counts.
                 If listaSemNenhum.Any Then
-                    restoList.AddRange(listaSemNenhum)
-                    listaSemNenhum.ForEach(Sub(x) x.Value = 1)
+                    restoList.RemoveAll(AddressOf listaSemNenhum.Contains)
                 End If
                 defaultList.Add(New GraficoETabela.ItemGrafico With {.SerieName = "Outras respostas", .FieldName = "Outras respostas", .Value = restoList.Sum(Function(x) x.Value)})
                 kvp.Value.DSGrafico = defaultList
@@ -61,8 +62,7 @@ Partial Public Class GraficosCaracterizacaoService
                 Dim naoTerei As GraficoETabela.ItemTabela = restoList.First
                 Dim listaSemNenhum As List(Of GraficoETabela.ItemTabela) = restoList.FindAll(Function(x) x.Valor = 0)
                 If listaSemNenhum.Any Then
-                    restoList.AddRange(listaSemNenhum)
-                    listaSemNenhum.ForEach(Sub(x) x.Valor = 1)
+                    restoList.RemoveAll(AddressOf listaSemNenhum.Contains)
                 End If
                 ' The group's percentage is the sum of already rounded row percentages, so it can
                 ' differ slightly from rounding the group's own share.

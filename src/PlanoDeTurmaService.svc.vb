@@ -33,9 +33,9 @@ Partial Public Class GraficosCaracterizacaoXService
                 Dim gDadosOutras = it.Value.DSGrafico.Take(emissor - 1).ToList
                 Dim gDB = it.Value.DSGrafico.Skip(emissor - 1).Take(it.Value.DSGrafico.Count - (emissor - 1)).ToList
                 Dim gItemOutras = gDB.First
-                ' Among the kept rows, only "Sim" and "Não" stay as they are; every other kept
-                ' answer also moves into the merged row.
-                Dim gOutrasRespostas = gDadosOutras.FindAll(Function(f) Not f.FieldName.Equals("Sim") AndAlso Not f.FieldName.Equals("Não"))
+                ' Among the kept rows, only answers with no count move into the merged row too;
+                ' "Sim" and "Não" always stay.
+                Dim gOutrasRespostas = gDadosOutras.FindAll(Function(f) f.Value = 0 AndAlso Not f.FieldName.Equals("Sim") AndAlso Not f.FieldName.Equals("Não"))
 
                 If gOutrasRespostas.Any Then
                     gDB.AddRange(gOutrasRespostas)
@@ -59,7 +59,7 @@ Partial Public Class GraficosCaracterizacaoXService
                 Dim tDB = it.Value.DSTabela.Skip(emissor - 1).Take(it.Value.DSTabela.Count - (emissor - 1)).ToList
                 Dim tItemOutras = tDB.First
 
-                Dim tOutrasRespostas = tDadosOutras.FindAll(Function(f) Not f.Designacao.Equals("Sim") AndAlso Not f.Designacao.Equals("Não"))
+                Dim tOutrasRespostas = tDadosOutras.FindAll(Function(f) f.Valor = 0 AndAlso Not f.Designacao.Equals("Sim") AndAlso Not f.Designacao.Equals("Não"))
 
                 If tOutrasRespostas.Any Then
                     tDB.AddRange(tOutrasRespostas)

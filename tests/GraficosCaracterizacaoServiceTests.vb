@@ -70,10 +70,13 @@ Public Class GraficosCaracterizacaoServiceTests
     Public Sub ManageOutros_CapsPiesAt12AndBarsAt10Rows()
         Pergunta(1, "Agregado")
         Pergunta(2, "Horas de descanso")
+        Pergunta(3, "Nº de retenções")
         Resposta(1, "Academica", "Agregado", QuinzeOpcoes)
         Resposta(1, "Academica", "Horas de descanso", QuinzeOpcoes)
+        ' Ten repeated years give the rows 0 to 10, of which 1 to 9 have no student.
+        Executar("insert into dbo.D_PercursoEscolarAluno select 1, 7, generate_series(2014, 2024)")
 
-        Dim t = Tabelas(Gerar(AppItem.Regular).GenerateRpt("2024/2025", "Ana", "Escola", "7A", ""))
+        Dim t = Tabelas(Gerar(AppItem.caracterizacao, 2).GenerateRpt("2024/2025", "Ana", "Escola", "7A", ""))
 
         Dim pizza = t("Com quem vives habitualmente?")
         Dim barras = t("Quantas horas costumas dormir por dia?")
@@ -83,6 +86,8 @@ Public Class GraficosCaracterizacaoServiceTests
         Assert.Equal(10, barras.LinhasDaTabela.Count)
         Assert.Equal("Outras respostas", barras.DadosDoGrafico.Last().FieldName)
         Assert.Equal(7, barras.DadosDoGrafico.Last().TotalField)
+        Assert.Equal("Outras respostas 0 0", Linhas(t("Nº de retenções")).Last())
+        Assert.Equal(0, t("Nº de retenções").DadosDoGrafico.Last().TotalField)
     End Sub
 
     <Fact>

@@ -70,7 +70,7 @@ Public Class GraficosCaracterizacaoXServiceTests
     End Sub
 
     <Fact>
-    Public Sub ManageOutros_PastTheCapKeepsOnlySimAndNao()
+    Public Sub ManageOutros_PastTheCapKeepsTheLargestAnswers()
         Pergunta(1, "Agregado")
         Resposta(1, "CFAE", "Agregado", QuinzeOpcoes)
         Resposta(2, "CFAE", "Agregado", "[""Sim""]")
@@ -78,8 +78,10 @@ Public Class GraficosCaracterizacaoXServiceTests
 
         Dim t = Tabelas(Gerar(1, 2).GenerateRpt("2024/2025", "Ana", "Escola", "7A, 10B", ""))("Com quem vives habitualmente?")
 
-        Assert.Equal({"Outras respostas 16", "Sim 2"}, t.DadosDoGrafico.Select(Function(d) d.FieldName & " " & d.TotalField))
-        Assert.Equal({"Outras respostas 16", "Sim 2"}, t.LinhasDaTabela.Select(Function(l) l.Descricao & " " & l.Numero))
+        ' Sim, Sem resposta and "A" to "I" are kept; the six answers "J" to "O" are merged.
+        Dim esperado = "ABCDEFGHI".Select(Function(c) c & " 1").Concat({"Outras respostas 6", "Sem resposta 1", "Sim 2"})
+        Assert.Equal(esperado, t.DadosDoGrafico.Select(Function(d) d.FieldName & " " & d.TotalField))
+        Assert.Equal(esperado, t.LinhasDaTabela.Select(Function(l) l.Descricao & " " & l.Numero))
     End Sub
 
     <Fact>
