@@ -358,7 +358,7 @@ Partial Public Class GraficosCaracterizacaoService
             .Valor = aSim
         })
         g.DSTabela.Add(New GraficoETabela.ItemTabela() With {
-            .Designacao = "Nao",
+            .Designacao = "Não",
             .Percentagem = pNao,
             .Valor = aNao
         })

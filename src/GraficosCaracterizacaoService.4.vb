@@ -81,10 +81,10 @@ Partial Public Class GraficosCaracterizacaoService
         'grafico, tabela
         Dim sim As Integer = lRespostas.Where(Function(resp) resp = 1).Count()
         Dim nao As Integer = lRespostas.Where(Function(resp) resp = 2).Count()
-        ' Only answers equal to 1 (Sim) or 2 (Não) are counted. Other answers appear in neither
-        ' row, but still count in the class-size denominator.
-        Dim simP As Double = Math.Round(sim * 100 / alunos.Count, 1)
-        Dim naoP As Double = Math.Round(nao * 100 / alunos.Count, 1)
+        ' Only answers equal to 1 (Sim) or 2 (Não) are counted, and the shares are of those
+        ' answers, not of the class; with no such answer both are 0.
+        Dim simP As Double = Math.Round(sim * 100 / Math.Max(sim + nao, 1), 1)
+        Dim naoP As Double = Math.Round(nao * 100 / Math.Max(sim + nao, 1), 1)
 
 
         'tabela
@@ -100,8 +100,8 @@ Partial Public Class GraficosCaracterizacaoService
 
 
     ''' <summary>
-    ''' The table describes computers at home, but the chart describes internet at home. Both are
-    ''' stored together under key "11".
+    ''' The table and the chart both count the students with a computer at home, stored under key
+    ''' "11". The internet counts are not shown.
     ''' </summary>
     Private Sub Aluno_Tens_computador_em_casa(ByVal titulo As String)
 
@@ -142,10 +142,10 @@ Partial Public Class GraficosCaracterizacaoService
 
         'Grafico
         gt.DSGrafico.Add(New GraficoETabela.ItemGrafico With
-                        {.FieldName = "Com internet", .SerieName = "Com internet", .Value = nSimI})
+                        {.FieldName = "Sim", .SerieName = "Sim", .Value = nSim})
 
         gt.DSGrafico.Add(New GraficoETabela.ItemGrafico With
-                        {.FieldName = "Sem internet", .SerieName = "Sem internet", .Value = nNaoI})
+                        {.FieldName = "Não", .SerieName = "Não", .Value = nNao})
 
         dGraficos(CStr(11)) = gt
 

@@ -113,10 +113,9 @@ Partial Public Class GraficosCaracterizacaoXService
         Dim nrAlunosSim = lRespostas.Where(Function(r) Boolean.Parse(r) = True).Count
         Dim nrAlunosNao = lRespostas.Where(Function(r) Boolean.Parse(r) = False).Count
 
-        ' The table counts answers from lRespostas, but the divisor is the class size, not the
-        ' number of answers.
-        Dim percom = Math.Round(nrAlunosSim * 100 / alunos.Count, 1)
-        Dim persem = Math.Round(nrAlunosNao * 100 / alunos.Count, 1)
+        ' The shares are of the answers in lRespostas, not of the class; with no answers both are 0.
+        Dim percom = Math.Round(nrAlunosSim * 100 / Math.Max(nrAlunosSim + nrAlunosNao, 1), 1)
+        Dim persem = Math.Round(nrAlunosNao * 100 / Math.Max(nrAlunosSim + nrAlunosNao, 1), 1)
 
         gt1.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = "Sim",
                                                            .Valor = nrAlunosSim,
@@ -141,8 +140,7 @@ Partial Public Class GraficosCaracterizacaoXService
         gt1.Circular = True
         gt1.Titulo = titulo
 
-        ' The table below is built from Tem_pc and the chart from Tem_internet, so one topic shows
-        ' two different questions.
+        ' The table and the chart are built from Tem_pc; the Tem_internet counts are not shown.
         Dim ig1 = alunos.GroupBy(Function(al) al.Tem_pc)
         Dim ig2 = alunos.GroupBy(Function(al) al.Tem_internet)
 
@@ -168,8 +166,8 @@ Partial Public Class GraficosCaracterizacaoXService
         Dim per3 = Math.Round(nr3 * 100 / alunos.Count, 1)
         Dim per4 = Math.Round(nr4 * 100 / alunos.Count, 1)
 
-        gt1.DSGrafico.Add(New GraficoETabela.ItemGrafico With {.FieldName = "Com internet", .SerieName = "Com internet", .Value = nr3})
-        gt1.DSGrafico.Add(New GraficoETabela.ItemGrafico With {.FieldName = "Sem internet", .SerieName = "Sem internet", .Value = nr4})
+        gt1.DSGrafico.Add(New GraficoETabela.ItemGrafico With {.FieldName = "Sim", .SerieName = "Sim", .Value = nr1})
+        gt1.DSGrafico.Add(New GraficoETabela.ItemGrafico With {.FieldName = "Não", .SerieName = "Não", .Value = nr2})
 
         dGraficos.Item(CStr(11)) = gt1
 

@@ -91,6 +91,20 @@ Public Class GraficosCaracterizacaoServiceTests
     End Sub
 
     <Fact>
+    Public Sub PCAndPLNM_ChartCountsComputersAndSharesAreOfTheAnswers()
+        Pergunta(1, "PC")
+        Pergunta(2, "Portugues lingua não materna")
+        Executar("update dbo.I_IdentAluno set TemComputador = PK_IdentAluno < 3, TemInternet = false")
+        Resposta(1, "Academica", "Portugues_lingua_material", "1")
+        Resposta(2, "Academica", "Portugues_lingua_material", "2")
+
+        Dim t = Tabelas(Gerar(AppItem.Regular).GenerateRpt("2024/2025", "Ana", "Escola", "7A", ""))
+
+        Assert.Equal({"Sim 2", "Não 1"}, t("Com computador").DadosDoGrafico.Select(Function(d) d.FieldName & " " & d.TotalField))
+        Assert.Equal({"Sim 1 50", "Não 1 50"}, Linhas(t("Português é a língua materna?")))
+    End Sub
+
+    <Fact>
     Public Sub RetentionAndNegativeCharts_RunOnlyForTheCharacterisationApp()
         Pergunta(1, "Nº de negativas no ano anterior")
         Pergunta(2, "Retenções no ano de escolaridade atual")

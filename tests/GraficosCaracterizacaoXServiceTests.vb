@@ -29,6 +29,8 @@ Public Class GraficosCaracterizacaoXServiceTests
         Pergunta(3, "Sexo")
         Pergunta(4, "Idade 15 Set")
         Pergunta(5, "Parentesco do Encarregado de Educação")
+        Pergunta(6, "PC")
+        Executar("update dbo.I_IdentAluno set TemComputador = PK_IdentAluno < 4, TemInternet = false")
         Resposta(1, "CFAE", "Agregado", "[""Pais""]")
         Resposta(2, "CFAE", "Agregado", "[""Avós""]")
         Resposta(3, "Profissional", "Agregado", "[""Pais""]")
@@ -46,6 +48,7 @@ Public Class GraficosCaracterizacaoXServiceTests
         Assert.Equal({"13 1", "14 1", "16 2"}, t("Idade a 15 de setembro").DadosDoGrafico.Select(Function(d) d.FieldName & " " & d.TotalField))
         Assert.Contains("Média 15 14.8", Linhas(t("Idade a 15 de setembro")))
         Assert.Equal({"Mãe 3 75", "Pai 1 25"}, Linhas(t("Encarregado de educação")))
+        Assert.Equal({"Não 1", "Sim 3"}, t("Com computador").DadosDoGrafico.Select(Function(d) d.FieldName & " " & d.TotalField))
         Assert.True(isolado.ModoComVariasTurmas)
         Assert.Equal("7A, 10B", isolado.Turma)
         Assert.Equal(t.Keys, Tabelas(isolado).Keys)
@@ -105,7 +108,7 @@ Public Class GraficosCaracterizacaoXServiceTests
         Dim profissional = Tabelas(Gerar(2).GenerateRpt("2024/2025", "Ana", "Escola", "10B", ""))("Português é a língua materna?")
 
         Assert.Equal({"Matriculado PLNM 1", "Não matriculado PLNM 3"}, ambas.DadosDoGrafico.Select(Function(d) d.FieldName & " " & d.TotalField))
-        Assert.Equal({"Não 1 25", "Sim 1 25"}, Linhas(ambas))
+        Assert.Equal({"Não 1 50", "Sim 1 50"}, Linhas(ambas))
         Assert.Equal({"Matriculado PLNM 2", "Não matriculado PLNM 0"}, profissional.DadosDoGrafico.Select(Function(d) d.FieldName & " " & d.TotalField))
     End Sub
 
