@@ -250,7 +250,8 @@ Partial Public Class GraficosCaracterizacaoService
         ' Age counts years only, so a student born in year Y is 13 for anoLetivo Y + 13 whatever
         ' the birth month.
         Dim dIdade = alunos.Select(Function(_a) anoLetivo - _a.NASCIMENTO.Year)
-        ' Min, Max and Average throw when alunos is empty.
+        ' Min, Max and Average need at least one student, so an empty class gets no age chart.
+        If Not alunos.Any() Then Return
         Dim minimo As Integer = dIdade.Min()
         Dim maximo As Integer = dIdade.Max()
         Dim media As Double = Math.Round(dIdade.Average(), 1)

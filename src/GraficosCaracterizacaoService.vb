@@ -55,9 +55,9 @@ Partial Public Class GraficosCaracterizacaoService
         Dim caracterizacoes = caracterizacoesW.GetCaracterizacaoTurma(alunosIds, anoLectivo, tEn, questionarioVal)
 
         Dim cService = New ConfigService(anoLectivo)
-        ' A config with this questionnaire id must exist for the year. The loop below reads it
-        ' without checking for Nothing.
-        Dim configQuestionario As Config.Questionario = cService.GetConfig().FirstOrDefault(Function(f) f.Id = questionarioVal)
+        ' With no config for this questionnaire id in the year, an empty one is used: it has no
+        ' questions, so no chart is built.
+        Dim configQuestionario As Config.Questionario = If(cService.GetConfig().FirstOrDefault(Function(f) f.Id = questionarioVal), New Config.Questionario)
 
 
         ' Charts are created in Ordem order, with Codigo breaking ties.

@@ -253,6 +253,11 @@ Partial Public Class GraficosCaracterizacaoXService
     End Sub
 
     Private Sub Aluno_Idade(titulo As String, anoLetivo As Integer)
+        ' Min, Max and Average need at least one student, so an empty class gets no age chart.
+        If Not alunos.Any Then
+            Return
+        End If
+
         Dim grafico As New GraficoETabela
         grafico.Titulo = titulo
         grafico.EscondeColunaNumero = True

@@ -53,10 +53,9 @@ Partial Public Class GraficosCaracterizacaoXService
 
         Dim serv = New Caracterizacao.Config.ConfigService(AnoLectivo)
 
-        ' The questionnaire id must exist in the configuration for this school year, because
-        ' FirstOrDefault returns Nothing otherwise and reading Perguntas then throws. Charts
-        ' follow Ordem, with Codigo breaking ties.
-        Dim perguntas = serv.GetConfig.FirstOrDefault(Function(f) f.Id = idQuestionario).Perguntas.OrderBy(Function(o) o.Ordem).ThenBy(Function(t) t.Codigo).ToList()
+        ' A questionnaire id with no configuration for this school year gets an empty one, so no
+        ' chart is built. Charts follow Ordem, with Codigo breaking ties.
+        Dim perguntas = If(serv.GetConfig.FirstOrDefault(Function(f) f.Id = idQuestionario), New Caracterizacao.Config.Questionario).Perguntas.OrderBy(Function(o) o.Ordem).ThenBy(Function(t) t.Codigo).ToList()
 
         For Each item As Caracterizacao.Config.Pergunta In perguntas
             ' Inactive questions get no chart.

@@ -105,6 +105,18 @@ Public Class GraficosCaracterizacaoServiceTests
     End Sub
 
     <Fact>
+    Public Sub NoQuestionnaireConfigOrNoStudents_GiveAReportWithoutCharts()
+        Pergunta(1, "Idade 15 Set")
+        Executar("insert into inovar.M_Turma values (3, 2024, 7, 7)")
+
+        Dim semConfig = New GraficosCaracterizacaoService(1, AppItem.Regular, New ConfigTurmaCaracterizacao With {.Questionario = "Outro"})
+        Dim semAlunos = Gerar(AppItem.Regular, 3)
+
+        Assert.Empty(Tabelas(semConfig.GenerateRpt("2024/2025", "Ana", "Escola", "7A", "")))
+        Assert.Empty(Tabelas(semAlunos.GenerateRpt("2024/2025", "Ana", "Escola", "7C", "")))
+    End Sub
+
+    <Fact>
     Public Sub RetentionAndNegativeCharts_RunOnlyForTheCharacterisationApp()
         Pergunta(1, "Nº de negativas no ano anterior")
         Pergunta(2, "Retenções no ano de escolaridade atual")

@@ -112,4 +112,15 @@ Public Class GraficosCaracterizacaoXServiceTests
         Assert.Equal({"Matriculado PLNM 2", "Não matriculado PLNM 0"}, profissional.DadosDoGrafico.Select(Function(d) d.FieldName & " " & d.TotalField))
     End Sub
 
+    <Fact>
+    Public Sub NoQuestionnaireConfigOrNoStudents_GiveAReportWithoutCharts()
+        Pergunta(1, "Idade 15 Set")
+        Executar("insert into profissional.M_Turma values (3, 2024, 10)")
+
+        Dim semConfig = New GraficosCaracterizacaoXService(New Dictionary(Of Integer, AppItem) From {{1, AppItem.EB}}, "Outro")
+
+        Assert.Empty(Tabelas(semConfig.GenerateRpt("2024/2025", "Ana", "Escola", "7A", "")))
+        Assert.Empty(Tabelas(Gerar(3).GenerateRpt("2024/2025", "Ana", "Escola", "10C", "")))
+    End Sub
+
 End Class
