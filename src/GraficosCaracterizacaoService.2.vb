@@ -38,12 +38,6 @@ Partial Public Class GraficosCaracterizacaoService
                 Dim defaultList As List(Of GraficoETabela.ItemGrafico) = kvp.Value.DSGrafico.Take(maxC - 1).ToList()
                 Dim restoList As List(Of GraficoETabela.ItemGrafico) = kvp.Value.DSGrafico.Skip(maxC - 1).Take(kvp.Value.DSGrafico.Count - (maxC - 1)).ToList()
                 Dim naoTerei As GraficoETabela.ItemGrafico = restoList.First
-                Dim listaSemNenhum As List(Of GraficoETabela.ItemGrafico) = restoList.FindAll(Function(x) x.Value = 0)
-                ' Items with no count are taken out of the group, so its total is the sum of the
-                ' real counts.
-                If listaSemNenhum.Any Then
-                    restoList.RemoveAll(AddressOf listaSemNenhum.Contains)
-                End If
                 defaultList.Add(New GraficoETabela.ItemGrafico With {.SerieName = "Outras respostas", .FieldName = "Outras respostas", .Value = restoList.Sum(Function(x) x.Value)})
                 kvp.Value.DSGrafico = defaultList
             End If
@@ -60,10 +54,6 @@ Partial Public Class GraficosCaracterizacaoService
                 Dim defaultList As List(Of GraficoETabela.ItemTabela) = kvp.Value.DSTabela.Take(maxC - 1).ToList()
                 Dim restoList As List(Of GraficoETabela.ItemTabela) = kvp.Value.DSTabela.Skip(maxC - 1).Take(kvp.Value.DSTabela.Count - (maxC - 1)).ToList()
                 Dim naoTerei As GraficoETabela.ItemTabela = restoList.First
-                Dim listaSemNenhum As List(Of GraficoETabela.ItemTabela) = restoList.FindAll(Function(x) x.Valor = 0)
-                If listaSemNenhum.Any Then
-                    restoList.RemoveAll(AddressOf listaSemNenhum.Contains)
-                End If
                 ' The group's percentage is the sum of already rounded row percentages, so it can
                 ' differ slightly from rounding the group's own share.
                 defaultList.Add(New GraficoETabela.ItemTabela With {.Designacao = "Outras respostas", .Valor = restoList.Sum(Function(x) x.Valor), .Percentagem = restoList.Sum(Function(x) x.Percentagem)})

@@ -101,7 +101,7 @@ Partial Public Class GraficosCaracterizacaoService
 
     ''' <summary>
     ''' The table and the chart both count the students with a computer at home, stored under key
-    ''' "11". The internet counts are not shown.
+    ''' "11".
     ''' </summary>
     Private Sub Aluno_Tens_computador_em_casa(ByVal titulo As String)
 
@@ -111,7 +111,6 @@ Partial Public Class GraficosCaracterizacaoService
 
         'grafico, tabela
         Dim alunosComp = alunos.GroupBy(Function(a) a.TemComputador)
-        Dim alunosInternet = alunos.GroupBy(Function(a) a.TemInternet)
 
         Dim aluCompSim = alunosComp.FirstOrDefault(Function(g) g.Key = True)
         Dim aluCompNao = alunosComp.FirstOrDefault(Function(g) g.Key = False)
@@ -129,16 +128,6 @@ Partial Public Class GraficosCaracterizacaoService
 
         gt.DSTabela.Add(New GraficoETabela.ItemTabela With
                         {.Designacao = "Nao", .Valor = nNao, .Percentagem = nNaoP})
-
-        'internet
-        Dim aluIntSim = alunosInternet.FirstOrDefault(Function(g) g.Key = True)
-        Dim aluIntNao = alunosInternet.FirstOrDefault(Function(g) g.Key = False)
-
-        Dim nSimI As Integer = If(aluIntSim Is Nothing, 0, aluIntSim.Count)
-        Dim nNaoI As Integer = If(aluIntNao Is Nothing, 0, aluIntNao.Count)
-
-        Dim nSimIP As Double = Math.Round(nSimI * 100 / alunos.Count, 1)
-        Dim nNaoIP As Double = Math.Round(nNaoI * 100 / alunos.Count, 1)
 
         'Grafico
         gt.DSGrafico.Add(New GraficoETabela.ItemGrafico With

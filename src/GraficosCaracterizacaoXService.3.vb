@@ -140,9 +140,8 @@ Partial Public Class GraficosCaracterizacaoXService
         gt1.Circular = True
         gt1.Titulo = titulo
 
-        ' The table and the chart are built from Tem_pc; the Tem_internet counts are not shown.
+        ' The table and the chart are both built from Tem_pc.
         Dim ig1 = alunos.GroupBy(Function(al) al.Tem_pc)
-        Dim ig2 = alunos.GroupBy(Function(al) al.Tem_internet)
 
         Dim g1 = ig1.FirstOrDefault(Function(p) p.Key = True)
         Dim g2 = ig1.FirstOrDefault(Function(p) p.Key = False)
@@ -155,16 +154,6 @@ Partial Public Class GraficosCaracterizacaoXService
 
         gt1.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = "Sim", .Valor = nr1, .Percentagem = per1})
         gt1.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = "Nao", .Valor = nr2, .Percentagem = per2})
-
-        Dim g3 = ig2.FirstOrDefault(Function(p) p.Key = True)
-        Dim g4 = ig2.FirstOrDefault(Function(p) p.Key = False)
-
-
-        Dim nr3 = If(g3 Is Nothing, 0, g3.Count) 'Num Alunos Com Internet
-        Dim nr4 = If(g4 Is Nothing, 0, g4.Count) 'Num Alunos Sem Internet
-
-        Dim per3 = Math.Round(nr3 * 100 / alunos.Count, 1)
-        Dim per4 = Math.Round(nr4 * 100 / alunos.Count, 1)
 
         gt1.DSGrafico.Add(New GraficoETabela.ItemGrafico With {.FieldName = "Sim", .SerieName = "Sim", .Value = nr1})
         gt1.DSGrafico.Add(New GraficoETabela.ItemGrafico With {.FieldName = "Não", .SerieName = "Não", .Value = nr2})

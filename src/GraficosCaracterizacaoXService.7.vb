@@ -56,7 +56,6 @@ Partial Public Class GraficosCaracterizacaoXService
         Public Property Ensino_articulado As Boolean?
         Public Property Tem_necessidades_especiais As Boolean
         Public Property Tem_pc As Boolean
-        Public Property Tem_internet As Boolean
         Public Property f_ParentescoEE As Integer
         Public Property f_NacionalidadeEE As Integer
         Public Property f_FormacaoAcademicaEE As Integer
@@ -83,7 +82,6 @@ Partial Public Class GraficosCaracterizacaoXService
             Ensino_articulado = AlunoComEnsinoArticulado
             Tem_necessidades_especiais = AlunoComNEE
             Tem_pc = TemComputador
-            Tem_internet = TemInternet
             f_ParentescoEE = Tipo
             f_NacionalidadeEE = FK_Nacionalidade
             f_FormacaoAcademicaEE = FK_FormacaoProfissional
