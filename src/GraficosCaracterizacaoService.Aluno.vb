@@ -58,7 +58,7 @@ Partial Public Class GraficosCaracterizacaoService
             Next
         End If
 
-        dGraficos("10") = g
+        dGraficos(GraphType.Aluno_Num_de_negativas_no_ano_anterior) = g
     End Sub
 
     Private Sub Aluno_Retencoes_no_ano_de_escolaridade_atual(idAno As Integer, anoLetivo As Integer, titulo As String)
@@ -114,7 +114,7 @@ Partial Public Class GraficosCaracterizacaoService
             .Percentagem = pNao
         })
 
-        dGraficos("1") = g
+        dGraficos(GraphType.Aluno_Retencoes_no_ano_de_escolaridade_atual) = g
     End Sub
 
     Private Sub Aluno_Num_de_retencoes(titulo As String)
@@ -143,7 +143,7 @@ Partial Public Class GraficosCaracterizacaoService
                 .Percentagem = percentagem
             })
         Next
-        dGraficos("2") = g
+        dGraficos(GraphType.Aluno_Num_de_retencoes) = g
     End Sub
 
     Private Sub Aluno_Ano_de_escolaridade_das_retencoes(titulo As String)
@@ -179,7 +179,7 @@ Partial Public Class GraficosCaracterizacaoService
                 .Percentagem = percentagem
             })
         Next
-        dGraficos("3") = g
+        dGraficos(GraphType.Aluno_Ano_de_escolaridade_das_retencoes) = g
     End Sub
 
     Private Sub Aluno_Genero(titulo As String)
@@ -208,7 +208,7 @@ Partial Public Class GraficosCaracterizacaoService
             })
         Next
 
-        dGraficos("0") = g
+        dGraficos(GraphType.Aluno_Genero) = g
     End Sub
 
     Private Sub Aluno_Nacionalidade(titulo As String)
@@ -238,7 +238,7 @@ Partial Public Class GraficosCaracterizacaoService
             })
         Next
 
-        dGraficos("4") = g
+        dGraficos(GraphType.Aluno_Nacionalidade) = g
     End Sub
 
     Private Sub Aluno_Idade(titulo As String, anoLetivo As Integer)
@@ -290,7 +290,7 @@ Partial Public Class GraficosCaracterizacaoService
             .Valor = media
         })
 
-        dGraficos("5") = g
+        dGraficos(GraphType.Aluno_Idade) = g
     End Sub
 
     Private Sub Aluno_ASE(titulo As String)
@@ -324,7 +324,7 @@ Partial Public Class GraficosCaracterizacaoService
             })
         Next
 
-        dGraficos("6") = g
+        dGraficos(GraphType.Aluno_ASE) = g
     End Sub
 
     Private Sub Aluno_Ensino_articulado(titulo As String)
@@ -364,6 +364,6 @@ Partial Public Class GraficosCaracterizacaoService
             .Valor = aNao
         })
 
-        dGraficos("7") = g
+        dGraficos(GraphType.Aluno_Ensino_articulado) = g
     End Sub
 End Class

@@ -49,7 +49,7 @@ Partial Public Class GraficosCaracterizacaoService
 
         ' Each chart is stored under a fixed numeric key, here "8". Running the method again
         ' replaces the earlier chart.
-        dGraficos(CStr(8)) = gt
+        dGraficos(GraphType.Aluno_NEE) = gt
     End Sub
 
     ''' <summary>
@@ -95,7 +95,7 @@ Partial Public Class GraficosCaracterizacaoService
         {.Designacao = "Não", .Valor = nao, .Percentagem = naoP})
 
 
-        dGraficos(CStr(9)) = gt
+        dGraficos(GraphType.Aluno_PLNM) = gt
     End Sub
 
 
@@ -136,7 +136,7 @@ Partial Public Class GraficosCaracterizacaoService
         gt.DSGrafico.Add(New GraficoETabela.ItemGrafico With
                         {.FieldName = "Não", .SerieName = "Não", .Value = nNao})
 
-        dGraficos(CStr(11)) = gt
+        dGraficos(GraphType.Aluno_Tens_computador_em_casa) = gt
 
     End Sub
 
@@ -157,7 +157,7 @@ Partial Public Class GraficosCaracterizacaoService
             gt.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.FieldName = nac.Try(id), .SerieName = nac.Try(id), .Value = total})
             gt.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = nac.Try(id), .Valor = total, .Percentagem = percent})
         Next
-        dGraficos(CStr(30)) = gt
+        dGraficos(GraphType.Pai_Nacionalidade) = gt
 
     End Sub
 
@@ -175,7 +175,7 @@ Partial Public Class GraficosCaracterizacaoService
             gt.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.FieldName = nac.Try(id), .SerieName = nac.Try(id), .Value = total})
             gt.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = nac.Try(id), .Valor = total, .Percentagem = percent})
         Next
-        dGraficos(CStr(31)) = gt
+        dGraficos(GraphType.Pai_Form_Academica) = gt
 
     End Sub
 
@@ -192,7 +192,7 @@ Partial Public Class GraficosCaracterizacaoService
             gt.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.FieldName = nac.Try(id), .SerieName = nac.Try(id), .Value = total})
             gt.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = nac.Try(id), .Valor = total, .Percentagem = percent})
         Next
-        dGraficos(CStr(32)) = gt
+        dGraficos(GraphType.Pai_Sit_Emprego) = gt
 
     End Sub
 
@@ -252,7 +252,7 @@ Partial Public Class GraficosCaracterizacaoService
             gt.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.FieldName = nome, .SerieName = nome, .Value = total})
 
         Next
-        dGraficos(CStr(33)) = gt
+        dGraficos(GraphType.Pai_Idade) = gt
     End Sub
 
     Private Sub Mae_Nacionalidade(ByVal titulo As String)
@@ -268,7 +268,7 @@ Partial Public Class GraficosCaracterizacaoService
             gt.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.FieldName = nac.Try(id), .SerieName = nac.Try(id), .Value = total})
             gt.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = nac.Try(id), .Valor = total, .Percentagem = percent})
         Next
-        dGraficos(CStr(34)) = gt
+        dGraficos(GraphType.Mae_Nacionalidade) = gt
     End Sub
 
 

@@ -51,7 +51,7 @@ Partial Public Class GraficosCaracterizacaoService
 
         ' Each method writes its own fixed slot, so running it again replaces the earlier chart.
         ' An empty student list still stores an empty chart here.
-        dGraficos(35) = graficoTabela
+        dGraficos(GraphType.Mae_Form_Academica) = graficoTabela
     End Sub
 
 #End Region
@@ -86,7 +86,7 @@ Partial Public Class GraficosCaracterizacaoService
                                                                                 })
         Next
 
-        dGraficos(36) = graficoTabela
+        dGraficos(GraphType.Mae_Sit_Emprego) = graficoTabela
     End Sub
 
 #End Region
@@ -147,7 +147,7 @@ Partial Public Class GraficosCaracterizacaoService
             graficoTabela.DSGrafico.Add(New GraficoETabela.ItemGrafico With {.FieldName = descricao, .SerieName = descricao, .Value = total})
         Next
 
-        dGraficos(37) = graficoTabela
+        dGraficos(GraphType.Mae_Idade) = graficoTabela
     End Sub
 
 #End Region
@@ -180,7 +180,7 @@ Partial Public Class GraficosCaracterizacaoService
             })
         Next
 
-        dGraficos(38) = graficoTabela
+        dGraficos(GraphType.EE_Parentesco) = graficoTabela
     End Sub
 
 #End Region
@@ -210,7 +210,7 @@ Partial Public Class GraficosCaracterizacaoService
                                         })
         Next
 
-        dGraficos(39) = graficoTabela
+        dGraficos(GraphType.EE_Nacionalidade) = graficoTabela
     End Sub
 
 #End Region
@@ -246,7 +246,7 @@ Partial Public Class GraficosCaracterizacaoService
                                                                                 })
         Next
 
-        dGraficos(40) = graficoTabela
+        dGraficos(GraphType.EE_Form_Academica) = graficoTabela
     End Sub
 
 #End Region
@@ -282,7 +282,7 @@ Partial Public Class GraficosCaracterizacaoService
                                                                                 })
         Next
 
-        dGraficos(41) = graficoTabela
+        dGraficos(GraphType.EE_Sit_Emprego) = graficoTabela
     End Sub
 
 #End Region
@@ -333,7 +333,7 @@ Partial Public Class GraficosCaracterizacaoService
             graficoTabela.DSGrafico.Add(New GraficoETabela.ItemGrafico With {.FieldName = descricao, .SerieName = descricao, .Value = total})
         Next
 
-        dGraficos(42) = graficoTabela
+        dGraficos(GraphType.EE_Idade) = graficoTabela
     End Sub
 
 #End Region

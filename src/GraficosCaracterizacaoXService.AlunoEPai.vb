@@ -42,7 +42,7 @@ Partial Public Class GraficosCaracterizacaoXService
 
         ' The key is the topic number as a string, and assigning through Item replaces any chart
         ' already stored for it.
-        dGraficos.Item(CStr(7)) = gt1
+        dGraficos(GraphType.Aluno_Ensino_articulado) = gt1
     End Sub
 
     ''' <summary>
@@ -77,7 +77,7 @@ Partial Public Class GraficosCaracterizacaoXService
         gt1.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = "Sim", .Valor = nrcom, .Percentagem = percom})
         gt1.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = "Nao", .Valor = nrsem, .Percentagem = persem})
 
-        dGraficos.Item(CStr(8)) = gt1
+        dGraficos(GraphType.Aluno_NEE) = gt1
     End Sub
 
     ''' <summary>
@@ -123,7 +123,7 @@ Partial Public Class GraficosCaracterizacaoXService
         gt1.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = "Não",
                                                            .Valor = nrAlunosNao,
                                                            .Percentagem = persem})
-        dGraficos(CStr(9)) = gt1
+        dGraficos(GraphType.Aluno_PLNM) = gt1
     End Sub
     ''' <summary>
     ''' e.g.: Sim 12 92.3%
@@ -158,7 +158,7 @@ Partial Public Class GraficosCaracterizacaoXService
         gt1.DSGrafico.Add(New GraficoETabela.ItemGrafico With {.FieldName = "Sim", .SerieName = "Sim", .Value = nr1})
         gt1.DSGrafico.Add(New GraficoETabela.ItemGrafico With {.FieldName = "Não", .SerieName = "Não", .Value = nr2})
 
-        dGraficos.Item(CStr(11)) = gt1
+        dGraficos(GraphType.Aluno_Tens_computador_em_casa) = gt1
 
     End Sub
     ''' <summary>
@@ -191,7 +191,7 @@ Partial Public Class GraficosCaracterizacaoXService
             gt1.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = dnacionalidades.Try(idnacionalidade), .Valor = nr, .Percentagem = per})
         Next
 
-        dGraficos.Item(CStr(30)) = gt1
+        dGraficos(GraphType.Pai_Nacionalidade) = gt1
     End Sub
 
 
@@ -225,7 +225,7 @@ Partial Public Class GraficosCaracterizacaoXService
             gt1.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = dfa.Try(idFormAcad), .Valor = nr, .Percentagem = per})
         Next
 
-        dGraficos.Item(CStr(31)) = gt1
+        dGraficos(GraphType.Pai_Form_Academica) = gt1
     End Sub
 
     ''' <summary>
@@ -259,7 +259,7 @@ Partial Public Class GraficosCaracterizacaoXService
             gt1.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = dSE.Try(idSE), .Valor = nr, .Percentagem = per})
         Next
 
-        dGraficos.Item(CStr(32)) = gt1
+        dGraficos(GraphType.Pai_Sit_Emprego) = gt1
 
     End Sub
 
@@ -320,7 +320,7 @@ Partial Public Class GraficosCaracterizacaoXService
             gt1.DSGrafico.Add(New GraficoETabela.ItemGrafico With {.FieldName = nome, .SerieName = nome, .Value = nr})
         Next
 
-        dGraficos.Item(CStr(33)) = gt1
+        dGraficos(GraphType.Pai_Idade) = gt1
     End Sub
 #End Region
 

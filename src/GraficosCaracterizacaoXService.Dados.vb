@@ -67,7 +67,7 @@ Partial Public Class GraficosCaracterizacaoXService
                     .Value = count
                 })
             Next
-            dGraficos(42) = aux
+            dGraficos(GraphType.EE_Idade) = aux
         End If
     End Sub
 

@@ -52,7 +52,7 @@ Partial Public Class GraficosCaracterizacaoXService
 
         ' The dictionary is keyed by String, so the number is stored as the key "34". Lookups must
         ' use that text.
-        dGraficos(34) = grafico
+        dGraficos(GraphType.Mae_Nacionalidade) = grafico
     End Sub
 
     Private Sub Mae_Form_Academica(titulo As String)
@@ -85,7 +85,7 @@ Partial Public Class GraficosCaracterizacaoXService
 
         Next
 
-        dGraficos(35) = grafico
+        dGraficos(GraphType.Mae_Form_Academica) = grafico
     End Sub
 
     Private Sub Mae_Sit_Emprego(titulo As String)
@@ -117,7 +117,7 @@ Partial Public Class GraficosCaracterizacaoXService
 
         Next
 
-        dGraficos(36) = grafico
+        dGraficos(GraphType.Mae_Sit_Emprego) = grafico
     End Sub
 
     ''' <summary>
@@ -192,7 +192,7 @@ Partial Public Class GraficosCaracterizacaoXService
 
         ' Only this chart leaves Circular unset and builds its labels from age ranges rather than
         ' a lookup table.
-        dGraficos(37) = grafico
+        dGraficos(GraphType.Mae_Idade) = grafico
 
     End Sub
 #End Region
@@ -231,7 +231,7 @@ Partial Public Class GraficosCaracterizacaoXService
         Next
 
         ' Slots 38 to 41 hold the guardian charts; 34 to 37 hold the mother charts.
-        dGraficos(38) = grafico
+        dGraficos(GraphType.EE_Parentesco) = grafico
     End Sub
 
 
@@ -264,7 +264,7 @@ Partial Public Class GraficosCaracterizacaoXService
 
         Next
 
-        dGraficos(39) = grafico
+        dGraficos(GraphType.EE_Nacionalidade) = grafico
     End Sub
 
     Private Sub EE_Form_Academica(titulo As String)
@@ -297,7 +297,7 @@ Partial Public Class GraficosCaracterizacaoXService
 
         Next
 
-        dGraficos(40) = grafico
+        dGraficos(GraphType.EE_Form_Academica) = grafico
     End Sub
 
     Private Sub EE_Sit_Emprego(titulo As String)
@@ -329,7 +329,7 @@ Partial Public Class GraficosCaracterizacaoXService
 
         Next
 
-        dGraficos(41) = grafico
+        dGraficos(GraphType.EE_Sit_Emprego) = grafico
     End Sub
 #End Region
 
