@@ -45,8 +45,7 @@ Partial Public Class GraficosCaracterizacaoService
         If dDisciplinasComNegativas.Values.Any() Then
             ' One chart slice per distinct subject; a student is counted once for each subject in
             ' their list.
-            For Each dsd In dDisciplinasComNegativas.SelectMany(Function(_kv1) _kv1.Value).Distinct()
-                Dim DesignacaoDaDisciplina As String = dsd
+            For Each DesignacaoDaDisciplina As String In dDisciplinasComNegativas.SelectMany(Function(_kv1) _kv1.Value).Distinct()
                 Dim valor = dDisciplinasComNegativas.Where(Function(_kv) _kv.Value.Contains(DesignacaoDaDisciplina)).Count()
                 Dim percentagem = Math.Round((valor * 100) / dDisciplinasComNegativas.Count, 1)
 
@@ -158,14 +157,11 @@ Partial Public Class GraficosCaracterizacaoService
         ' KeyNotFoundException.
         Dim dNomesAnos = New NomeAnoEscolarCollection().Where(NomeAnoEscolar.Columns.Pk_NomeAnoEscolar, Comparison.In, distinctKeys).Load().ToDictionary(Function(_na1) _na1.Pk_NomeAnoEscolar, Function(_na) _na.Nome)
         For Each idNAE In distinctKeys
-            ' The lambda uses this copy, because in this language version the For Each variable is
-            ' shared across iterations.
-            Dim idNAE_ = idNAE
-            Dim valor = dAnos.Where(Function(_kv) _kv.Value.Contains(idNAE_)).Count()
+            Dim valor = dAnos.Where(Function(_kv) _kv.Value.Contains(idNAE)).Count()
             ' The percentage is over the whole class, so a student retained in several years adds
             ' to several rows and the total can exceed 100.
             Dim percentagem = Math.Round((valor * 100) / alunos.Count, 1)
-            Dim titulo_ = dNomesAnos(idNAE_)
+            Dim titulo_ = dNomesAnos(idNAE)
 
             g.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {
                 .FieldName = titulo_,
@@ -281,8 +277,8 @@ Partial Public Class GraficosCaracterizacaoService
         })
         g.DSTabela.Add(New GraficoETabela.ItemTabela() With {
             .Designacao = "Moda",
-            .Percentagem = CDbl(moda),
-            .Valor = CDbl(moda)
+            .Percentagem = moda,
+            .Valor = moda
         })
         g.DSTabela.Add(New GraficoETabela.ItemTabela() With {
             .Designacao = "Média",

@@ -23,8 +23,6 @@ Partial Public Class GraficosCaracterizacaoService
                 kvp.Value.DSGrafico = kvp.Value.DSGrafico.OrderByDescending(Function(x) x.Value).ToList()
                 kvp.Value.DSTabela = kvp.Value.DSTabela.OrderByDescending(Function(x) x.Valor).ToList()
             End If
-            Dim lItensZerados As List(Of GraficoETabela.ItemGrafico) = kvp.Value.DSGrafico.FindAll(Function(x) x.Value = 0)
-            Dim lItensZeradosTabela As List(Of GraficoETabela.ItemTabela) = kvp.Value.DSTabela.FindAll(Function(x) x.Valor = 0)
             Dim mudouQtd As Boolean
 
             ' True only when every count is zero and the data are not intervals. A descending sort
@@ -37,7 +35,6 @@ Partial Public Class GraficosCaracterizacaoService
             If kvp.Value.DSGrafico.Count > maxC Then
                 Dim defaultList As List(Of GraficoETabela.ItemGrafico) = kvp.Value.DSGrafico.Take(maxC - 1).ToList()
                 Dim restoList As List(Of GraficoETabela.ItemGrafico) = kvp.Value.DSGrafico.Skip(maxC - 1).Take(kvp.Value.DSGrafico.Count - (maxC - 1)).ToList()
-                Dim naoTerei As GraficoETabela.ItemGrafico = restoList.First
                 defaultList.Add(New GraficoETabela.ItemGrafico With {.SerieName = "Outras respostas", .FieldName = "Outras respostas", .Value = restoList.Sum(Function(x) x.Value)})
                 kvp.Value.DSGrafico = defaultList
             End If
@@ -53,7 +50,6 @@ Partial Public Class GraficosCaracterizacaoService
             If kvp.Value.DSTabela.Count > maxC Then
                 Dim defaultList As List(Of GraficoETabela.ItemTabela) = kvp.Value.DSTabela.Take(maxC - 1).ToList()
                 Dim restoList As List(Of GraficoETabela.ItemTabela) = kvp.Value.DSTabela.Skip(maxC - 1).Take(kvp.Value.DSTabela.Count - (maxC - 1)).ToList()
-                Dim naoTerei As GraficoETabela.ItemTabela = restoList.First
                 ' The group's percentage is the sum of already rounded row percentages, so it can
                 ' differ slightly from rounding the group's own share.
                 defaultList.Add(New GraficoETabela.ItemTabela With {.Designacao = "Outras respostas", .Valor = restoList.Sum(Function(x) x.Valor), .Percentagem = restoList.Sum(Function(x) x.Percentagem)})

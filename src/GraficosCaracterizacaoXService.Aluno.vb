@@ -21,14 +21,10 @@ Partial Public Class GraficosCaracterizacaoXService
             Return
         End If
 
-        ' FindAll with a predicate that always returns True gives a new list holding every
-        ' student.
-        Dim aAlunos As List(Of Aluno) = alunos.FindAll(Function(j) True)
-
         ' anoLetivo - 1 is the previous school year. Both lookups are keyed by the student's
         ' PK_IdentAluno.
-        Dim dNegativasNoAnoAnterior As Dictionary(Of Integer, Integer) = Caracterizacao.Load.NotasDoRegularLoader.GetNegativas(aAlunos.Select(Function(j) j.PK_IdentAluno), anoLetivo - 1)
-        Dim dDisciplinas As Dictionary(Of Integer, List(Of String)) = Caracterizacao.Load.NotasDoRegularLoader.DaDisciplinasComNegativas(aAlunos.Select(Function(j) j.PK_IdentAluno), anoLetivo - 1)
+        Dim dNegativasNoAnoAnterior As Dictionary(Of Integer, Integer) = Caracterizacao.Load.NotasDoRegularLoader.GetNegativas(alunos.Select(Function(j) j.PK_IdentAluno), anoLetivo - 1)
+        Dim dDisciplinas As Dictionary(Of Integer, List(Of String)) = Caracterizacao.Load.NotasDoRegularLoader.DaDisciplinasComNegativas(alunos.Select(Function(j) j.PK_IdentAluno), anoLetivo - 1)
 
         Dim grafico As New GraficoETabela
         grafico.Circular = True
@@ -82,8 +78,6 @@ Partial Public Class GraficosCaracterizacaoXService
             Return
         End If
 
-        Dim aAlunos As List(Of Aluno) = alunos.FindAll(Function(j) True)
-
         Dim dRetencoes As Dictionary(Of Integer, List(Of Integer)) = GetRetencaoNoAno(anoLetivo)
 
         Dim grafico As New GraficoETabela
@@ -92,7 +86,7 @@ Partial Public Class GraficosCaracterizacaoXService
 
         Dim numAlunosRetidos As Integer = 0
         Dim numAlunosNaoRetidos As Integer = 0
-        For Each aluno As Aluno In aAlunos
+        For Each aluno As Aluno In alunos
             If dRetencoes.ContainsKey(aluno.PK_IdentAluno) Then
                 ' A student counts as retained only if idAno appears at least twice in their list.
                 ' For example, {5, 6, 6} with idAno 6 gives 2 - 1 = 1, so the student is retained.
@@ -110,8 +104,8 @@ Partial Public Class GraficosCaracterizacaoXService
         Next
         ' Both shares use the whole class as the base. For example, 3 retained out of 25 gives
         ' 12.0 and 22 not retained gives 88.0.
-        Dim percentagemRetidos As Double = Math.Round(numAlunosRetidos * 100 / aAlunos.Count, 1)
-        Dim percentagemNaoRetidos As Double = Math.Round(numAlunosNaoRetidos * 100 / aAlunos.Count, 1)
+        Dim percentagemRetidos As Double = Math.Round(numAlunosRetidos * 100 / alunos.Count, 1)
+        Dim percentagemNaoRetidos As Double = Math.Round(numAlunosNaoRetidos * 100 / alunos.Count, 1)
 
         grafico.DSGrafico.Add(New GraficoETabela.ItemGrafico With {.FieldName = "Sim", .SerieName = "Sim", .Value = numAlunosRetidos})
         grafico.DSGrafico.Add(New GraficoETabela.ItemGrafico With {.FieldName = "Não", .SerieName = "Não", .Value = numAlunosNaoRetidos})
@@ -133,8 +127,6 @@ Partial Public Class GraficosCaracterizacaoXService
             Return
         End If
 
-        Dim aAlunos As List(Of Aluno) = alunos.FindAll(Function(j) True)
-
         Dim dRetencoes As Dictionary(Of Integer, Integer) = GetRetencoes()
 
         Dim grafico As New GraficoETabela
@@ -146,7 +138,7 @@ Partial Public Class GraficosCaracterizacaoXService
             Dim ii As Integer = i
 
             Dim numAlunos As Integer = dRetencoes.Where(Function(j) j.Value = ii).Count
-            Dim percentagem As Double = Math.Round(numAlunos * 100 / aAlunos.Count, 1)
+            Dim percentagem As Double = Math.Round(numAlunos * 100 / alunos.Count, 1)
 
             Dim chave As String = ii.ToString
             grafico.DSGrafico.Add(New GraficoETabela.ItemGrafico With {.FieldName = chave, .SerieName = chave, .Value = numAlunos})
@@ -165,8 +157,6 @@ Partial Public Class GraficosCaracterizacaoXService
             Return
         End If
 
-        Dim aAlunos As List(Of Aluno) = alunos.FindAll(Function(j) True)
-
         Dim dRetencoes As Dictionary(Of Integer, List(Of Integer)) = GetAnosRetencoes()
 
         Dim grafico As New GraficoETabela
@@ -179,13 +169,11 @@ Partial Public Class GraficosCaracterizacaoXService
         Dim dNomesAnoEscolar As Dictionary(Of Integer, String) = (New NomeAnoEscolarCollection).Where(NomeAnoEscolar.Columns.Pk_NomeAnoEscolar, SubSonic.Comparison.In, idsAno).Load.ToDictionary(Function(j) j.Pk_NomeAnoEscolar, Function(j) j.Nome)
 
         For Each idAno As Integer In idsAno
-            Dim ii As Integer = idAno
-
             ' Contains counts a student once per school year, even if they were retained in that
             ' year more than once. Since a student can be retained in several years, the
             ' percentages can add to more than 100.
-            Dim numAlunos As Integer = dRetencoes.Where(Function(j) j.Value.Contains(ii)).Count
-            Dim percentagem As Double = Math.Round(numAlunos * 100 / aAlunos.Count, 1)
+            Dim numAlunos As Integer = dRetencoes.Where(Function(j) j.Value.Contains(idAno)).Count
+            Dim percentagem As Double = Math.Round(numAlunos * 100 / alunos.Count, 1)
 
             Dim chave As String = dNomesAnoEscolar(idAno)
             grafico.DSGrafico.Add(New GraficoETabela.ItemGrafico With {.FieldName = chave, .SerieName = chave, .Value = numAlunos})

@@ -49,12 +49,11 @@ Partial Public Class GraficosCaracterizacaoXService
                 End If
             Next
 
-            For Each varItem In dict
-                Dim ori = varItem
+            For Each ori In dict
                 ' Both ends are counted inclusively, whatever the "[a, b[" label shows.
                 Dim count As Integer = listaIdades.Count(Function(x) x >= ori.Key AndAlso x <= ori.Value)
                 ' Share of all Inovar students, to one decimal. For example, 7 of 28 gives 25.0.
-                Dim percentagem = Math.Round(CDbl(CInt(count * 100) / CInt(alunos_.Count())), 1)
+                Dim percentagem = Math.Round(count * 100 / alunos_.Count, 1)
                 Dim key As String = "[" & ori.Key & ", " & ori.Value & "["
                 aux.DSTabela.Add(New GraficoETabela.ItemTabela() With {
                     .Designacao = key,

@@ -32,7 +32,6 @@ Partial Public Class GraficosCaracterizacaoXService
             If it.Value.DSGrafico.Count > emissor Then
                 Dim gDadosOutras = it.Value.DSGrafico.Take(emissor - 1).ToList
                 Dim gDB = it.Value.DSGrafico.Skip(emissor - 1).Take(it.Value.DSGrafico.Count - (emissor - 1)).ToList
-                Dim gItemOutras = gDB.First
                 ' Among the kept rows, only answers with no count move into the merged row too;
                 ' "Sim" and "Não" always stay.
                 Dim gOutrasRespostas = gDadosOutras.FindAll(Function(f) f.Value = 0 AndAlso Not f.FieldName.Equals("Sim") AndAlso Not f.FieldName.Equals("Não"))
@@ -57,8 +56,6 @@ Partial Public Class GraficosCaracterizacaoXService
             If it.Value.DSTabela.Count > emissor Then
                 Dim tDadosOutras = it.Value.DSTabela.Take(emissor - 1).ToList
                 Dim tDB = it.Value.DSTabela.Skip(emissor - 1).Take(it.Value.DSTabela.Count - (emissor - 1)).ToList
-                Dim tItemOutras = tDB.First
-
                 Dim tOutrasRespostas = tDadosOutras.FindAll(Function(f) f.Valor = 0 AndAlso Not f.Designacao.Equals("Sim") AndAlso Not f.Designacao.Equals("Não"))
 
                 If tOutrasRespostas.Any Then
