@@ -23,11 +23,11 @@ Partial Public Class GraficosCaracterizacaoService
                 kvp.Value.DSGrafico = kvp.Value.DSGrafico.OrderByDescending(Function(x) x.Value).ToList()
                 kvp.Value.DSTabela = kvp.Value.DSTabela.OrderByDescending(Function(x) x.Valor).ToList()
             End If
-            Dim mudouQtd As Boolean
+            Dim ordenaGraficoPorNome As Boolean
 
             ' True only when every count is zero and the data are not intervals. A descending sort
             ' by value says nothing then, so the chart is re-sorted by name further down.
-            mudouQtd = If(kvp.Value.DSGrafico.Any(Function(x) x.Value <> 0) OrElse kvp.Value.Intervalos, False, True)
+            ordenaGraficoPorNome = If(kvp.Value.DSGrafico.Any(Function(x) x.Value <> 0) OrElse kvp.Value.Intervalos, False, True)
 
             ' Caps the number of slices or bars at maxC. For example, a pie with 15 answers keeps
             ' the top 11 and turns the remaining 4 into one "Outras respostas" slice, giving 12 in
@@ -39,13 +39,13 @@ Partial Public Class GraficosCaracterizacaoService
                 kvp.Value.DSGrafico = defaultList
             End If
 
-            If mudouQtd Then
+            If ordenaGraficoPorNome Then
                 kvp.Value.DSGrafico = kvp.Value.DSGrafico.OrderBy(Function(x) x.SerieName).ToList
             End If
 
-            Dim mudouQtdTabela As Boolean
+            Dim ordenaTabelaPorNome As Boolean
 
-            mudouQtdTabela = If(kvp.Value.DSTabela.Any(Function(x) x.Valor <> 0) OrElse kvp.Value.Intervalos, False, True)
+            ordenaTabelaPorNome = If(kvp.Value.DSTabela.Any(Function(x) x.Valor <> 0) OrElse kvp.Value.Intervalos, False, True)
 
             If kvp.Value.DSTabela.Count > maxC Then
                 Dim defaultList As List(Of GraficoETabela.ItemTabela) = kvp.Value.DSTabela.Take(maxC - 1).ToList()
@@ -56,7 +56,7 @@ Partial Public Class GraficosCaracterizacaoService
                 kvp.Value.DSTabela = defaultList
             End If
 
-            If mudouQtdTabela Then
+            If ordenaTabelaPorNome Then
                 kvp.Value.DSTabela = kvp.Value.DSTabela.OrderBy(Function(x) x.Designacao).ToList
             End If
         Next

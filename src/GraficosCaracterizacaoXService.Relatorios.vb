@@ -12,7 +12,7 @@ Partial Public Class GraficosCaracterizacaoXService
         For Each it In dGraficos
             ' Row limit: 12 for pie charts, 10 for bar charts. One slot is kept for the merged
             ' row. For example, a pie chart with 15 answers keeps 11 and merges 4.
-            Dim emissor = If(it.Value.Circular, 12, 10)
+            Dim maxC = If(it.Value.Circular, 12, 10)
 
             ' Interval charts keep their start-ordered sequence; all others are ranked by count so
             ' the smallest answers are the ones merged.
@@ -26,51 +26,51 @@ Partial Public Class GraficosCaracterizacaoXService
 
             ' Decided before the merge, so a chart that had no "Outras respostas" row is re-sorted
             ' alphabetically even after one is added.
-            Dim outrasGrfPensar = Not dGraficoOutras.Any(Function(x) x.SerieName.Equals("Outras respostas")) AndAlso Not it.Value.Intervalo
-            Dim outrasTblPensar = Not dTabelaOutras.Any(Function(x) x.Designacao.Equals("Outras respostas")) AndAlso Not it.Value.Intervalo
+            Dim ordenaGraficoPorNome = Not dGraficoOutras.Any(Function(x) x.SerieName.Equals("Outras respostas")) AndAlso Not it.Value.Intervalo
+            Dim ordenaTabelaPorNome = Not dTabelaOutras.Any(Function(x) x.Designacao.Equals("Outras respostas")) AndAlso Not it.Value.Intervalo
 
-            If it.Value.DSGrafico.Count > emissor Then
-                Dim gDadosOutras = it.Value.DSGrafico.Take(emissor - 1).ToList
-                Dim gDB = it.Value.DSGrafico.Skip(emissor - 1).Take(it.Value.DSGrafico.Count - (emissor - 1)).ToList
+            If it.Value.DSGrafico.Count > maxC Then
+                Dim gDadosOutras = it.Value.DSGrafico.Take(maxC - 1).ToList
+                Dim gResto = it.Value.DSGrafico.Skip(maxC - 1).Take(it.Value.DSGrafico.Count - (maxC - 1)).ToList
                 ' Among the kept rows, only answers with no count move into the merged row too;
                 ' "Sim" and "Não" always stay.
                 Dim gOutrasRespostas = gDadosOutras.FindAll(Function(f) f.Value = 0 AndAlso Not f.FieldName.Equals("Sim") AndAlso Not f.FieldName.Equals("Não"))
 
                 If gOutrasRespostas.Any Then
-                    gDB.AddRange(gOutrasRespostas)
+                    gResto.AddRange(gOutrasRespostas)
                     gOutrasRespostas.ForEach(Sub(f) gDadosOutras.Remove(f))
                 End If
 
-                ' Count > emissor guarantees gDB is not empty, so the merged value always comes
+                ' Count > maxC guarantees gResto is not empty, so the merged value always comes
                 ' from at least one item.
                 gDadosOutras.Add(New GraficoETabela.ItemGrafico With {.SerieName = "Outras respostas",
                                                                       .FieldName = "Outras respostas",
-                                                                      .Value = gDB.Sum(Function(dd) dd.Value)})
+                                                                      .Value = gResto.Sum(Function(dd) dd.Value)})
                 it.Value.DSGrafico = gDadosOutras
             End If
 
-            If outrasGrfPensar Then
+            If ordenaGraficoPorNome Then
                 it.Value.DSGrafico = it.Value.DSGrafico.OrderBy(Function(f) f.SerieName).ToList
             End If
 
-            If it.Value.DSTabela.Count > emissor Then
-                Dim tDadosOutras = it.Value.DSTabela.Take(emissor - 1).ToList
-                Dim tDB = it.Value.DSTabela.Skip(emissor - 1).Take(it.Value.DSTabela.Count - (emissor - 1)).ToList
+            If it.Value.DSTabela.Count > maxC Then
+                Dim tDadosOutras = it.Value.DSTabela.Take(maxC - 1).ToList
+                Dim tResto = it.Value.DSTabela.Skip(maxC - 1).Take(it.Value.DSTabela.Count - (maxC - 1)).ToList
                 Dim tOutrasRespostas = tDadosOutras.FindAll(Function(f) f.Valor = 0 AndAlso Not f.Designacao.Equals("Sim") AndAlso Not f.Designacao.Equals("Não"))
 
                 If tOutrasRespostas.Any Then
-                    tDB.AddRange(tOutrasRespostas)
+                    tResto.AddRange(tOutrasRespostas)
                     tOutrasRespostas.ForEach(Sub(f) tDadosOutras.Remove(f))
                 End If
 
                 tDadosOutras.Add(New GraficoETabela.ItemTabela With {.Designacao = "Outras respostas",
-                                                                     .Valor = tDB.Sum(Function(dd) dd.Valor),
-                                                                     .Percentagem = tDB.Sum(Function(dd) dd.Percentagem)})
+                                                                     .Valor = tResto.Sum(Function(dd) dd.Valor),
+                                                                     .Percentagem = tResto.Sum(Function(dd) dd.Percentagem)})
 
                 it.Value.DSTabela = tDadosOutras
             End If
 
-            If outrasTblPensar Then
+            If ordenaTabelaPorNome Then
                 it.Value.DSTabela = it.Value.DSTabela.OrderBy(Function(f) f.Designacao).ToList
             End If
         Next
@@ -205,7 +205,7 @@ Partial Public Class GraficosCaracterizacaoXService
             ' If any answer is a JSON list, every selected option counts separately. Non-JSON
             ' answers, including the padding, each become one blank.
             If lOps.Any(Function(f) Caracterizacao.Helpers.Utils.EJson(f)) Then
-                Dim iTrimos = New List(Of Tuple(Of Integer, Integer))
+                Dim intList = New List(Of Tuple(Of Integer, Integer))
                 Dim ops = New List(Of String)
                 Dim nNaoJson As Integer = 0
 
@@ -215,7 +215,7 @@ Partial Public Class GraficosCaracterizacaoXService
                         If intervalo Then
                             ' Only the first and last elements are used; CInt throws if either one
                             ' is not numeric.
-                            iTrimos.Add(New Tuple(Of Integer, Integer)(CInt(oL.First), CInt(oL.Last)))
+                            intList.Add(New Tuple(Of Integer, Integer)(CInt(oL.First), CInt(oL.Last)))
                         Else
                             ops.AddRange(oL)
                         End If
@@ -226,7 +226,7 @@ Partial Public Class GraficosCaracterizacaoXService
 
                 If intervalo Then
                     ' Interval answers are sorted by their start value and labelled "start / end".
-                    lOps = iTrimos.OrderBy(Function(f) f.Item1).Select(Function(f) f.Item1 & " / " & f.Item2).ToList
+                    lOps = intList.OrderBy(Function(f) f.Item1).Select(Function(f) f.Item1 & " / " & f.Item2).ToList
                 Else
                     lOps = ops
                 End If
