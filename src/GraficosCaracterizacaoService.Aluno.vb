@@ -161,16 +161,16 @@ Partial Public Class GraficosCaracterizacaoService
             ' The percentage is over the whole class, so a student retained in several years adds
             ' to several rows and the total can exceed 100.
             Dim percentagem = Math.Round((valor * 100) / alunos.Count, 1)
-            Dim titulo_ = dNomesAnos(idNAE)
+            Dim chave = dNomesAnos(idNAE)
 
             g.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {
-                .FieldName = titulo_,
-                .SerieName = titulo_,
+                .FieldName = chave,
+                .SerieName = chave,
                 .Value = valor
             })
 
             g.DSTabela.Add(New GraficoETabela.ItemTabela() With {
-                .Designacao = titulo_,
+                .Designacao = chave,
                 .Valor = valor,
                 .Percentagem = percentagem
             })
@@ -189,16 +189,16 @@ Partial Public Class GraficosCaracterizacaoService
             Dim valor = dBySex.Count()
             Dim percentagem = Math.Round((valor * 100) / alunos.Count, 1)
             ' Any SEXO other than "M", including Nothing, is labelled Raparigas.
-            Dim titulo__ = If(sexo = "M", "Rapazes", "Raparigas")
+            Dim chave = If(sexo = "M", "Rapazes", "Raparigas")
 
             g.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {
-                .FieldName = titulo__,
-                .SerieName = titulo__,
+                .FieldName = chave,
+                .SerieName = chave,
                 .Value = valor
             })
 
             g.DSTabela.Add(New GraficoETabela.ItemTabela() With {
-                .Designacao = titulo__,
+                .Designacao = chave,
                 .Valor = valor,
                 .Percentagem = percentagem
             })

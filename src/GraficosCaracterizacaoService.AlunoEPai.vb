@@ -208,14 +208,14 @@ Partial Public Class GraficosCaracterizacaoService
 
         Dim candidatos = alunos.FindAll(Function(a) a.DataNascimento_Pai <> Date.MinValue)
 
-        Dim ids = candidatos.Select(Function(x) x.DataNascimento_Pai.Year)
+        Dim anos = candidatos.Select(Function(x) x.DataNascimento_Pai.Year)
 
         ' With no known years the method returns before storing anything, so entry "33" keeps
         ' whatever it already held.
-        If Not ids.Any() Then Return
-        Dim menor = ids.Min()
+        If Not anos.Any() Then Return
+        Dim menor = anos.Min()
         ' One past the latest year, so the latest year falls inside the last half-open band.
-        Dim fim = ids.Max() + 1
+        Dim fim = anos.Max() + 1
         ' "/" is floating division here. For years 1960 to 1985, fim is 1986 and the width is
         ' ceiling(26 / 10) = 3. The width is never below 2.
         Dim inc As Double = Math.Ceiling((fim - menor) / 10)

@@ -36,7 +36,7 @@ Partial Public Class GraficosCaracterizacaoService
         Dim alunosIds = alunos.[Select](Function(f) f.PK_IdentAluno).Distinct
 
 
-        Dim caracterizacoesW = New Load.Loader(SQL.GetConnectionString(BdItem.Inovar_Mais_Dev__Admin), SQL.GetConnectionString(BdItem.Inovar_Mais_Dev__Base), SQL.GetConnectionString(BdItem.Inovar_Mais_DEV), SQL.GetConnectionString(BdItem.Inovar_Mais_DevServer__Base_MEDIAS), SQL.GetConnectionString(BdItem.Caraterizacao))
+        Dim loader = New Load.Loader(SQL.GetConnectionString(BdItem.Inovar_Mais_Dev__Admin), SQL.GetConnectionString(BdItem.Inovar_Mais_Dev__Base), SQL.GetConnectionString(BdItem.Inovar_Mais_DEV), SQL.GetConnectionString(BdItem.Inovar_Mais_DevServer__Base_MEDIAS), SQL.GetConnectionString(BdItem.Caraterizacao))
 
         ' This default is used only when the class config names no questionnaire. The same
         ' value selects both the answers and the config, so the two stay matched.
@@ -52,7 +52,7 @@ Partial Public Class GraficosCaracterizacaoService
         If app = AppItem.Profissional Then
             tEn = TipoDeEnsino.Profissional
         End If
-        Dim caracterizacoes = caracterizacoesW.GetCaracterizacaoTurma(alunosIds, anoLectivo, tEn, questionarioVal)
+        Dim caracterizacoes = loader.GetCaracterizacaoTurma(alunosIds, anoLectivo, tEn, questionarioVal)
 
         Dim cService = New ConfigService(anoLectivo)
         ' With no config for this questionnaire id in the year, an empty one is used: it has no

@@ -141,22 +141,22 @@ Partial Public Class GraficosCaracterizacaoXService
         gt1.Titulo = titulo
 
         ' The table and the chart are both built from Tem_pc.
-        Dim ig1 = alunos.GroupBy(Function(al) al.Tem_pc)
+        Dim ig = alunos.GroupBy(Function(al) al.Tem_pc)
 
-        Dim g1 = ig1.FirstOrDefault(Function(p) p.Key = True)
-        Dim g2 = ig1.FirstOrDefault(Function(p) p.Key = False)
+        Dim g_sim = ig.FirstOrDefault(Function(p) p.Key = True)
+        Dim g_nao = ig.FirstOrDefault(Function(p) p.Key = False)
 
-        Dim nr1 = If(g1 Is Nothing, 0, g1.Count) 'Num Alunos Sim
-        Dim nr2 = If(g2 Is Nothing, 0, g2.Count) 'Num Alunos Não
+        Dim nrsim = If(g_sim Is Nothing, 0, g_sim.Count)
+        Dim nrnao = If(g_nao Is Nothing, 0, g_nao.Count)
 
-        Dim per1 = Math.Round(nr1 * 100 / alunos.Count, 1)
-        Dim per2 = Math.Round(nr2 * 100 / alunos.Count, 1)
+        Dim persim = Math.Round(nrsim * 100 / alunos.Count, 1)
+        Dim pernao = Math.Round(nrnao * 100 / alunos.Count, 1)
 
-        gt1.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = "Sim", .Valor = nr1, .Percentagem = per1})
-        gt1.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = "Nao", .Valor = nr2, .Percentagem = per2})
+        gt1.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = "Sim", .Valor = nrsim, .Percentagem = persim})
+        gt1.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = "Nao", .Valor = nrnao, .Percentagem = pernao})
 
-        gt1.DSGrafico.Add(New GraficoETabela.ItemGrafico With {.FieldName = "Sim", .SerieName = "Sim", .Value = nr1})
-        gt1.DSGrafico.Add(New GraficoETabela.ItemGrafico With {.FieldName = "Não", .SerieName = "Não", .Value = nr2})
+        gt1.DSGrafico.Add(New GraficoETabela.ItemGrafico With {.FieldName = "Sim", .SerieName = "Sim", .Value = nrsim})
+        gt1.DSGrafico.Add(New GraficoETabela.ItemGrafico With {.FieldName = "Não", .SerieName = "Não", .Value = nrnao})
 
         dGraficos(GraphType.Aluno_Tens_computador_em_casa) = gt1
 
@@ -280,38 +280,38 @@ Partial Public Class GraficosCaracterizacaoXService
         ' An age of 0 is treated as unknown and kept out of the buckets.
         Dim aluns = alunos.FindAll(Function(e) e.Idade_pai <> 0)
 
-        Dim ids = (From p In aluns Select p.Idade_pai)
+        Dim idades = (From p In aluns Select p.Idade_pai)
         ' With no known ages nothing is stored under key 33, so any earlier entry for that topic
         ' stays.
-        If ids.Any = False Then Exit Sub
-        Dim minid = ids.Min
+        If idades.Any = False Then Exit Sub
+        Dim minIdade = idades.Min
         ' One is added because buckets are half-open; without it the oldest father would fall
         ' outside every bucket.
-        Dim maxid = ids.Max + 1
+        Dim maxIdade = idades.Max + 1
         Dim numdel = 10
         ' Bucket width is the age span over ten, rounded up and at least 2, so ten buckets always
-        ' reach maxid. E.g. ages 30 to 52: maxid 53, span 23, width 3, giving [30, 33[ … [48, 51[
-        ' and a last [51, 53[.
-        Dim med = Math.Ceiling((maxid - minid) / numdel)
+        ' reach maxIdade. E.g. ages 30 to 52: maxIdade 53, span 23, width 3, giving [30, 33[ …
+        ' [48, 51[ and a last [51, 53[.
+        Dim med = Math.Ceiling((maxIdade - minIdade) / numdel)
         If med < 2 Then med = 2
         Dim dintervalos = New Dictionary(Of Integer, Integer)
-        Dim id = minid
+        Dim inicio = minIdade
 
         For i = 1 To numdel
-            Dim it = id + med
-            ' The last bucket is cut short at maxid instead of running past it, and is skipped if
+            Dim it = inicio + med
+            ' The last bucket is cut short at maxIdade instead of running past it, and is skipped if
             ' it would be empty.
-            If it > maxid Then
-                If maxid <> id Then dintervalos(id) = maxid
+            If it > maxIdade Then
+                If maxIdade <> inicio Then dintervalos(inicio) = maxIdade
                 Exit For
             End If
-            dintervalos(id) = it
-            id += med
+            dintervalos(inicio) = it
+            inicio += med
         Next
         For Each interv In dintervalos
             Dim v1 = interv.Key
             Dim v2 = interv.Value
-            Dim nr = ids.Count(Function(e) e >= v1 AndAlso e < v2)
+            Dim nr = idades.Count(Function(e) e >= v1 AndAlso e < v2)
             Dim nome = "[" + v1.ToString + ", " + v2.ToString + "["
             ' The divisor is the whole class, including fathers with age 0, so percentages here
             ' can sum to less than 100.
